@@ -291,12 +291,12 @@ Partial Module Module1
 
         ' Stored growth for months 1 to 4 shrinks with the cut, so later daily transfers to branch
         ' wood shrink too.
-        For month = 1 To 4
+        For month As Integer = 1 To 4
             gro_stem(month) = gro_stem(month) * (1 - fraction_cut)
             gro_branch(month) = gro_branch(month) * (1 - fraction_cut)
         Next
         If (lai_pruned > 0) Then
-            For day = nlss + 1 To 1 Step -1
+            For day As Integer = nlss + 1 To 1 Step -1
                 grolf(day) = grolf(day) * (1 - pruning_fraction)
             Next
         End If
