@@ -407,7 +407,7 @@ Partial Module Module1
 
         sla = Val(tree_growth_data("sla"))
         area_single_leaf = Val(tree_growth_data("area_single_leaf"))
-        nws = Val(tree_growth_data("nws"))
+        nlss = Val(tree_growth_data("nws"))
         nbs = Val(tree_growth_data("nbs"))
         lad_max = Val(tree_growth_data("lad_max"))
         rue_veg = Val(tree_growth_data("rue_veg"))

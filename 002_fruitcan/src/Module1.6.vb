@@ -731,6 +731,7 @@ Partial Module Module1
 
         If (wleaf < 0) Then wleaf = 0
         lai = wleaf * sla
+        If (lai > lai_max) Then lai_max = lai
 
         delta_lai = gwleaf * sla
 
@@ -758,9 +759,9 @@ Partial Module Module1
         v_tree = v_per_area * ddx * ddy
         tree_volume = v_tree
 
-        If (orchard_type = "hedgerow") Then
+        If (orchard_type = "spheroid") Then
             ratio_yx = ddy / ddx
-            ' Hedgerow: solves rx from the tree volume, with ry = ratio_yx * rx and rz tied to
+            ' Spheroid: solves rx from the tree volume, with ry = ratio_yx * rx and rz tied to
             ' their geometric mean. An exponent of 0.33 stands for the cube root.
             rx = (0.75 * v_tree / (pi * ratio_yx * (1 + ratio_yx) * 0.5 * ratio_rzrx)) ^ 0.33
             ry = rx * ratio_yx
@@ -772,7 +773,7 @@ Partial Module Module1
             gc_tree = min(gc_tree, 1)
             r_sphere = (3 * v_tree / 4 / pi) ^ (1 / 3)
         Else
-            ' Other orchards: height and cover come from volume spread along ddy.
+            ' Hedgerow: height and cover come from volume spread along ddy.
             h_plants = Math.Sqrt(v_tree * ratio_rzrx / ddy) + h_void
             gc_tree = Math.Sqrt(v_tree / ratio_rzrx / ddy) / ddx
             rx = ddx / 2 * gc_tree

@@ -816,9 +816,9 @@ Partial Module Module1
                 fstage(iyearsim, f_stage) = xdate
                 sumdtt_fstage(5) = 0.0
             End If
-        ElseIf f_stage = 6 Then
-            If (sumdtt_fstage(6) > phenology_data("tt_fruit_end")) Then
-                ' Stage 6 wraps back to 0, which closes the yearly cycle.
+        ElseIf f_stage >= 6 Then
+            If (f_stage = 7 Or sumdtt_fstage(6) > phenology_data("tt_fruit_end")) Then
+                ' Stage 6, or 7 after a full harvest, wraps back to 0 and closes the yearly cycle.
                 f_stage = 0
                 fstage(iyearsim, f_stage) = xdate
                 sumdtt_fstage(6) = 0.0
@@ -840,17 +840,17 @@ Partial Module Module1
 
         End If
 
-        If f_stage > 0 Then
+        If f_stage > 0 And f_stage < 6 Then
             xstage = f_stage + sumdtt_fstage(f_stage) / temp_f_stage_dtts(f_stage)
         End If
         If v_stage > 0 Then
             ystage = v_stage + sumdtt_vstage(v_stage) / temp_v_stage_dtts(v_stage)
         End If
 
-        ' On doy_start_spring, a tree still in stage 0 jumps to stage 2. Its chilling_factor is
+        ' On start_spring_day, a tree still in stage 0 jumps to stage 2. Its chilling_factor is
         ' the fraction of the requirement met: for example, 600 of 800 hours gives 0.75. The chill
         ' sum is reset on this day every year, and p1f_hours must be non-zero.
-        If (doy = doy_start_spring) Then
+        If (doy = start_spring_day) Then
 
             If f_stage = 0 Then
                 i_code_chill = 0
@@ -879,7 +879,7 @@ Partial Module Module1
             If v_stage = 1 And rate_daylength(latitude_deg, doy) < 0.0 Then
                 chill_hour(e, n_hours_below)
                 sum_n_hours_below = sum_n_hours_below + n_hours_below
-                If (sum_n_hours_below > n_hours_below_parameter) Then
+                If (sum_n_hours_below > sum_n_hours_below_threshold) Then
                     v_stage = 0
                     sum_n_hours_below = 0.0
 
