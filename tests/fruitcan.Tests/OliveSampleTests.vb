@@ -1,0 +1,78 @@
+''' <summary>The olive sample of data/, started with no argument: input_options_run.txt.</summary>
+Public Class OliveRun
+    Public ReadOnly Run As New SampleRun("")
+    Public Function Table(name As String) As List(Of String())
+        Return Run.Table("olive", "olive_rainfed", name & "_olive_sample")
+    End Function
+End Class
+
+Public Class OliveSampleTests
+    Implements IClassFixture(Of OliveRun)
+    Private ReadOnly olive As OliveRun
+
+    Public Sub New(fixture As OliveRun)
+        olive = fixture
+    End Sub
+
+    <Fact>
+    Public Sub Run_writes_each_enabled_output_with_a_row_a_day_or_a_year()
+        Assert.True(olive.Run.ExitCode = 0, olive.Run.Output)
+        Dim days = 366 + 365 + 365
+        Dim expected As New Dictionary(Of String, Integer) From {
+            {"output_growth_daily", days}, {"output_water_daily", days}, {"output_phenology_daily", days},
+            {"output_soil_water_content", days}, {"output_co2_flux", days}, {"output_hourly", days * 24},
+            {"output_growth_annual", 3}, {"output_water_annual", 3}, {"output_ratios_annual", 3}, {"output_carbon_storage", 3}}
+        For Each kv In expected
+            Dim rows = olive.Table(kv.Key)
+            Assert.True(rows(0)(0) = "date" Or rows(0)(0) = "year", kv.Key)
+            Assert.Equal(kv.Value, rows.Count - 1)
+        Next
+        Assert.Equal({2016.0, 2017.0, 2018.0}, SampleRun.Column(olive.Table("output_growth_annual"), "year"))
+        Assert.False(File.Exists(Path.Combine(olive.Run.Folder, "out", "olive", "olive_rainfed", "output_grass_daily_olive_sample.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub Daily_water_has_no_NaN_and_yearly_rain_matches_the_weather_file()
+        Assert.DoesNotContain(olive.Table("output_water_daily").SelectMany(Function(r) r), Function(x) x.Contains("NaN") Or x.Contains("Infinity"))
+        Dim weather = File.ReadAllLines(Path.Combine(olive.Run.Folder, "weather", "example_station.csv")).Skip(1).Select(Function(l) l.Split(","c))
+        Dim rain = SampleRun.Column(olive.Table("output_water_annual"), "sum_rain")
+        For y = 0 To 2
+            Dim year = (2016 + y).ToString()
+            Dim expected = weather.Where(Function(w) w(0).StartsWith(year)).Sum(Function(w) Val(w(4)))
+            Assert.InRange(rain(y), expected - 0.5, expected + 0.5)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Olive_sets_fruit_and_is_harvested_from_the_second_year()
+        Dim annual = olive.Table("output_growth_annual")
+        For Each name In {"yield_fresh", "yield_dry", "nfru"}
+            Dim values = SampleRun.Column(annual, name)
+            Assert.Equal(0.0, values(0))
+            Assert.All(values.Skip(1), Sub(v) Assert.True(v > 0, name))
+        Next
+        Assert.All(SampleRun.Column(annual, "lai"), Sub(v) Assert.True(v > 0.5))
+    End Sub
+
+    <Fact>
+    Public Sub Crown_keeps_its_cover_on_day_one_and_grows()
+        Dim daily = olive.Table("output_growth_daily")
+        Dim gc = SampleRun.Column(daily, "gc")
+        Dim volume = SampleRun.Column(daily, "tree_volume")
+        Assert.InRange(gc(0), 0.34, 0.37)
+        Assert.True(volume.Last() > volume.First())
+        For i = 1 To volume.Length - 1
+            Assert.True(Math.Abs(volume(i) - volume(i - 1)) < 0.05 * volume(i - 1), "jump on row " & i)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Phenology_is_finite_and_leaves_stage_7_after_harvest()
+        Dim phen = olive.Table("output_phenology_daily")
+        Assert.DoesNotContain(phen.SelectMany(Function(r) r), Function(x) x.Contains("NaN") Or x.Contains("Infinity"))
+        Dim stage = SampleRun.Column(phen, "fruit_stage")
+        Dim harvest_rows = Enumerable.Range(0, stage.Length).Where(Function(i) stage(i) = 7).ToList()
+        Assert.Equal(3, harvest_rows.Count)
+        Assert.All(harvest_rows.Take(2), Sub(i) Assert.Contains(2.0, stage.Skip(i)))
+    End Sub
+End Class
