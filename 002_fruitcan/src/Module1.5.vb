@@ -696,9 +696,9 @@ Partial Module Module1
         wleaf = lai / sla
 
         '************** stem and branch
+        age_start = age
         If wbranch = 0 Or i_option_dynamic = 0 Then
-            ' age_start is set from age only at the end of this sub, so here it still holds its
-            ' value from before the call. With i_option_dynamic = 0 this default is always used.
+            ' With i_option_dynamic = 0 this default is always used.
             wbranch = 50 * age_start
         End If
 
