@@ -200,7 +200,7 @@ Partial Module Module1
         Dim record As Hashtable = New Hashtable()
         ' A partial harvest leaves the rest on the tree. Only pc_harvest 100 resets phenology and
         ' the season's dry matter.
-        yield = wfruit * pc_harvest / 100 : wfruit -= yield
+        yield = wfruit * pc_harvest / 100 : wfruit *= 1 - pc_harvest / 100
         n_fruit_h = n_fruit * pc_harvest / 100 : n_fruit -= n_fruit_h
         yield_hi = seasonal_dm * hi_max
         If (pc_harvest = 100) Then
