@@ -191,6 +191,19 @@ Partial Module Module1
         tt_grass_senes_start = grass_data("tt_grass_senes_start")
         tt_grass_senes_end = grass_data("tt_grass_senes_end")
         initial_grass_biomass = grass_data("initial_grass_biomass")
+        tt_herbicide_kill = grass_data("tt_herbicide_kill")
+        date_start_grass = grass_data("date_start_grass")
+        date_end_grass = grass_data("date_end_grass")
+
+        ' Grass cover (1) on the days of year from date_start_grass to date_end_grass, both included and
+        ' across the new year when the start is later, and fallow (0) elsewhere.
+        For i = 1 To 366
+            If date_start_grass <= date_end_grass Then
+                code_grass(i) = If(i >= date_start_grass And i <= date_end_grass, 1, 0)
+            Else
+                code_grass(i) = If(i >= date_start_grass Or i <= date_end_grass, 1, 0)
+            End If
+        Next i
 
     End Sub
 

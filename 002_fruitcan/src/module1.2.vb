@@ -814,7 +814,7 @@ Partial Module Module1
                 nlines = nlines + 1
                 pruning_day = myarray(0)
                 type_pruning = myarray(1)
-                prun_dict.Add(pruning_day, type_pruning)
+                pruning_dict.Add(pruning_day, type_pruning)
                 strLine = objReader.ReadLine
             Loop
         End Using
