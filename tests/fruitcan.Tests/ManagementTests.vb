@@ -1,0 +1,41 @@
+''' <summary>Pruning, thinning, harvest and tillage (olive_managed) and the grass cover model (olive_grass).</summary>
+Public Class ManagementTests
+
+    Private Shared Function Annual(run As SampleRun) As List(Of String())
+        Assert.True(run.ExitCode = 0, run.Output)
+        Return run.Table("olive", "olive_managed", "output_growth_annual_olive_managed")
+    End Function
+
+    <Fact>
+    Public Sub Pruning_cuts_wood_in_its_years_and_thinning_keeps_its_share_of_fruit()
+        Dim managed = Annual(New SampleRun("input_options_olive_managed.txt"))
+        Assert.Equal({0.0, 1.0, 1.0}, SampleRun.Column(managed, "pruning_wood").Select(Function(w) If(w > 10, 1.0, w)))
+        Assert.All(SampleRun.Column(managed, "yield_fresh").Skip(1), Sub(v) Assert.True(v > 0))
+
+        Dim unthinned = Annual(New SampleRun("input_options_olive_managed.txt", Sub(folder) File.WriteAllText(Path.Combine(folder, "out", "olive", "olive_managed", "input_thinning.txt"), "")))
+        Dim kept = SampleRun.Column(managed, "nfru")(1) / SampleRun.Column(unthinned, "nfru")(1)
+        Assert.InRange(kept, 0.59, 0.61)
+    End Sub
+
+    <Fact>
+    Public Sub Grass_grows_after_sowing_is_cut_at_mowing_and_dies_after_herbicide()
+        Dim run As New SampleRun("input_options_olive_grass.txt")
+        Assert.True(run.ExitCode = 0, run.Output)
+        For Each name In Directory.GetFiles(Path.Combine(run.Folder, "out", "olive", "olive_grass"), "output_*.csv")
+            Assert.DoesNotContain("NaN", File.ReadAllText(name))
+        Next
+        Dim grass = run.Table("olive", "olive_grass", "output_grass_daily_olive_grass")
+        Dim day = Function(d As String) grass.FindIndex(Function(r) r(0) = d) - 1
+        Dim lai = SampleRun.Column(grass, "lai_grass")
+        Dim green = SampleRun.Column(grass, "lai_grass_green")
+        Dim ep = SampleRun.Column(grass, "ep_grass_over_orchard")
+        Dim biomass = SampleRun.Column(grass, "biomass_grass")
+        Dim sowing = day("10/15/2016"), mowing = day("04/10/2017"), herbicide = day("05/02/2017")
+        Assert.Equal(0.0, lai(sowing))
+        Assert.True(lai(sowing + 30) > 0.3 And ep(sowing + 30) > 0)
+        Assert.True(biomass(mowing - 1) > 50)
+        Assert.Equal(0.0, biomass(mowing))
+        Assert.True(green(herbicide - 1) > 0.5)
+        Assert.All(green.Skip(herbicide), Sub(g) Assert.Equal(0.0, g))
+    End Sub
+End Class
