@@ -76,3 +76,74 @@ Public Class OliveSampleTests
         Assert.All(harvest_rows.Take(2), Sub(i) Assert.Contains(2.0, stage.Skip(i)))
     End Sub
 End Class
+
+''' <summary>Hedgerow orchards, sub-daily weather and irrigation, each against the rainfed olive sample.</summary>
+Public Class OliveVariantTests
+    Implements IClassFixture(Of OliveRun)
+    Private ReadOnly olive As OliveRun
+
+    Public Sub New(fixture As OliveRun)
+        olive = fixture
+    End Sub
+
+    Private Shared Function Variant_run(work_dir As String, Optional edit As Action(Of String) = Nothing) As SampleRun
+        Dim run As New SampleRun("input_options_" & work_dir & ".txt", edit)
+        Assert.True(run.ExitCode = 0, run.Output)
+        Assert.True(run.Finite("olive", work_dir), "NaN or Infinity in the outputs of " & work_dir)
+        Return run
+    End Function
+
+    <Fact>
+    Public Sub Hedgerow_crown_and_interception_differ_from_the_spheroid()
+        Dim hedge = Variant_run("olive_hedgerow")
+        Dim daily = hedge.Table("olive", "olive_hedgerow", "output_growth_daily_olive_hedgerow")
+        Dim spheroid = olive.Table("output_growth_daily")
+        Assert.InRange(SampleRun.Column(daily, "gc")(0), 0.49, 0.52)
+        Assert.InRange(SampleRun.Column(daily, "tree_volume")(0), 7.4, 7.6)
+        Dim qd_hedge = SampleRun.Column(daily, "qd").Average()
+        Dim qd_spheroid = SampleRun.Column(spheroid, "qd").Average()
+        Assert.True(Math.Abs(qd_hedge - qd_spheroid) > 0.02, qd_hedge & " " & qd_spheroid)
+        Assert.All(SampleRun.Column(hedge.Table("olive", "olive_hedgerow", "output_growth_annual_olive_hedgerow"), "yield_dry").Skip(1), Sub(v) Assert.True(v > 0))
+    End Sub
+
+    <Fact>
+    Public Sub Wrong_orchard_type_shows_a_message_and_ends()
+        Dim run As New SampleRun("", SampleRun.Edit("olive_rainfed", "input_orchard.txt", "spheroid", "cylinder"),
+                                 Sub()
+                                     Dim xdotool = Diagnostics.Process.Start("timeout", "60 xdotool search --sync --name ^fruitcan$ key --window %1 Return")
+                                     xdotool.WaitForExit()
+                                     Assert.Equal(0, xdotool.ExitCode)
+                                 End Sub)
+        Assert.Equal(0, run.ExitCode)
+        Assert.Single(run.Table("olive", "olive_rainfed", "output_water_daily_olive_sample"))
+    End Sub
+
+    <Fact>
+    Public Sub Sub_daily_weather_gives_the_daily_run_s_ET0_and_photosynthesis()
+        Dim hourly = Variant_run("olive_subdaily")
+        Dim daily = Variant_run("olive_subdaily", SampleRun.Edit("", "input_options_olive_subdaily.txt", "example_station_hourly.csv", "example_station.csv"))
+        Dim table = Function(run As SampleRun, name As String) run.Table("olive", "olive_subdaily", name & "_olive_subdaily")
+        Dim et0_h = SampleRun.Column(table(hourly, "output_water_daily"), "etopm")
+        Dim et0_d = SampleRun.Column(table(daily, "output_water_daily"), "etopm")
+        Assert.Equal(14, et0_h.Length)
+        For i = 0 To 13
+            Assert.InRange(et0_h(i), 0.99 * et0_d(i), 1.01 * et0_d(i))
+        Next
+        Dim phot_h = SampleRun.Column(table(hourly, "output_growth_daily"), "gross_phot").Sum()
+        Dim phot_d = SampleRun.Column(table(daily, "output_growth_daily"), "gross_phot").Sum()
+        Assert.InRange(phot_h, 0.9 * phot_d, 1.1 * phot_d)
+        Assert.True(phot_h > 50)
+    End Sub
+
+    <Theory>
+    <InlineData("olive_irrig_plan")>
+    <InlineData("olive_irrig_program")>
+    Public Sub Irrigation_waters_the_orchard_and_raises_transpiration(work_dir As String)
+        Dim run = Variant_run(work_dir)
+        Dim water = run.Table("olive", work_dir, "output_water_annual_" & work_dir)
+        Assert.All(SampleRun.Column(water, "sum_irrigation"), Sub(v) Assert.True(v > 100))
+        Assert.Contains(SampleRun.Column(run.Table("olive", work_dir, "output_water_daily_" & work_dir), "riego"), Function(v) v > 0)
+        Dim rainfed = SampleRun.Column(olive.Table("output_water_annual"), "sum_ep_tree").Sum()
+        Assert.True(SampleRun.Column(water, "sum_ep_tree").Sum() > rainfed + 100)
+    End Sub
+End Class

@@ -7,7 +7,7 @@ Public Class SampleRun
     Public ReadOnly ExitCode As Integer
     Public ReadOnly Output As String
 
-    Public Sub New(options_file As String, Optional edit As Action(Of String) = Nothing)
+    Public Sub New(options_file As String, Optional edit As Action(Of String) = Nothing, Optional answer As Action = Nothing)
         Folder = Path.Combine(Path.GetTempPath(), "fruitcan_" & Guid.NewGuid().ToString("N"))
         CopyFolder(DataFolder(), Folder)
         If edit IsNot Nothing Then edit(Folder)
@@ -19,6 +19,7 @@ Public Class SampleRun
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         Using p = Diagnostics.Process.Start(start)
             Dim err = p.StandardError.ReadToEndAsync()
+            If answer IsNot Nothing Then answer()
             Output = p.StandardOutput.ReadToEnd() & err.Result
             p.WaitForExit()
             ExitCode = p.ExitCode
@@ -42,6 +43,23 @@ Public Class SampleRun
             If Path.GetFileName(d) <> "weather_analysis" Then CopyFolder(d, Path.Combine(target, Path.GetFileName(d)))
         Next
     End Sub
+
+    ''' <summary>Copies the folder of a run with the given edit of one of its input files.</summary>
+    Public Shared Function Edit(work_dir As String, file_name As String, old_text As String, new_text As String) As Action(Of String)
+        Return Sub(folder)
+                   Dim name = Path.Combine(folder, "out", "olive", work_dir, file_name)
+                   If work_dir = "" Then name = Path.Combine(folder, file_name)
+                   File.WriteAllText(name, File.ReadAllText(name).Replace(old_text, new_text))
+               End Sub
+    End Function
+
+    ''' <summary>True when no output file of the run folder holds NaN or Infinity.</summary>
+    Public Function Finite(species As String, work_dir As String) As Boolean
+        Return Directory.GetFiles(Path.Combine(Folder, "out", species, work_dir), "output_*.csv").All(Function(f)
+                                                                                                          Dim text = File.ReadAllText(f)
+                                                                                                          Return Not text.Contains("NaN") And Not text.Contains("Infinity")
+                                                                                                      End Function)
+    End Function
 
     ''' <summary>The rows of an output file of the run folder, header first, split at the commas.</summary>
     Public Function Table(species As String, work_dir As String, name As String) As List(Of String())
