@@ -3,6 +3,7 @@ Public Class AlmondSampleTests
 
     Private Shared Function Annual(run As SampleRun) As List(Of String())
         Assert.True(run.ExitCode = 0, run.Output)
+        Assert.True(run.Finite("almond", "almond_rainfed"))
         Return run.Table("almond", "almond_rainfed", "output_growth_annual_almond_sample")
     End Function
 

@@ -3,6 +3,7 @@ Public Class ManagementTests
 
     Private Shared Function Annual(run As SampleRun) As List(Of String())
         Assert.True(run.ExitCode = 0, run.Output)
+        Assert.True(run.Finite("olive", "olive_managed"))
         Return run.Table("olive", "olive_managed", "output_growth_annual_olive_managed")
     End Function
 
@@ -21,9 +22,7 @@ Public Class ManagementTests
     Public Sub Grass_grows_after_sowing_is_cut_at_mowing_and_dies_after_herbicide()
         Dim run As New SampleRun("input_options_olive_grass.txt")
         Assert.True(run.ExitCode = 0, run.Output)
-        For Each name In Directory.GetFiles(Path.Combine(run.Folder, "out", "olive", "olive_grass"), "output_*.csv")
-            Assert.DoesNotContain("NaN", File.ReadAllText(name))
-        Next
+        Assert.True(run.Finite("olive", "olive_grass"))
         Dim grass = run.Table("olive", "olive_grass", "output_grass_daily_olive_grass")
         Dim day = Function(d As String) grass.FindIndex(Function(r) r(0) = d) - 1
         Dim lai = SampleRun.Column(grass, "lai_grass")

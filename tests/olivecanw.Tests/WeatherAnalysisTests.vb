@@ -6,14 +6,6 @@ Imports ClosedXML.Excel
 ''' </summary>
 Public Class WeatherAnalysisTests
 
-    Private Shared Function DataFolder() As String
-        Dim dir = New DirectoryInfo(AppContext.BaseDirectory)
-        Do Until File.Exists(Path.Combine(dir.FullName, "data", "input_options_run.txt"))
-            dir = dir.Parent
-        Loop
-        Return Path.Combine(dir.FullName, "data")
-    End Function
-
     ''' <summary>Daily (year, day of year, rain, mean temperature, tmin) of the station file.</summary>
     Private Shared Function Station(folder As String) As List(Of Tuple(Of Integer, Integer, Double, Double, Double))
         Return File.ReadAllLines(Path.Combine(folder, "weather", "example_station.csv")).Skip(1).Select(Function(l)
@@ -28,7 +20,7 @@ Public Class WeatherAnalysisTests
         Dim work = Path.Combine(Path.GetTempPath(), "olivecanw_" & Guid.NewGuid().ToString("N"))
         For Each part In {"weather", "other_files"}
             Directory.CreateDirectory(Path.Combine(work, part))
-            For Each f In Directory.GetFiles(Path.Combine(DataFolder(), part))
+            For Each f In Directory.GetFiles(Path.Combine(SampleRun.DataFolder(), part))
                 File.Copy(f, Path.Combine(work, part, Path.GetFileName(f)))
             Next
         Next
