@@ -2,9 +2,6 @@
 ' The application framework of olivecanw: it opens Form1 as the main window.
 '------------------------------------------------------------------------------
 
-Option Strict On
-Option Explicit On
-
 Namespace My
 
     Partial Friend Class MyApplication
