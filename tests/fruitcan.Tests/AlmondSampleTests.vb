@@ -2,8 +2,7 @@
 Public Class AlmondSampleTests
 
     Private Shared Function Annual(run As SampleRun) As List(Of String())
-        Assert.True(run.ExitCode = 0, run.Output)
-        Assert.True(run.Finite("almond", "almond_rainfed"))
+        run.Assert_finished_without_NaN("almond", "almond_rainfed")
         Return run.Table("almond", "almond_rainfed", "output_growth_annual_almond_sample")
     End Function
 
@@ -35,10 +34,7 @@ Public Class AlmondSampleTests
 
     <Fact>
     Public Sub Almond_without_dynamic_growth_restarts_each_year_with_wood()
-        Dim run As New SampleRun("input_options_almond.txt", Sub(folder)
-                                                                  Dim options = Path.Combine(folder, "out", "almond", "almond_rainfed", "input_options_simulation.txt")
-                                                                  File.WriteAllText(options, File.ReadAllText(options).Replace("i_option_dynamic,1", "i_option_dynamic,0"))
-                                                              End Sub)
+        Dim run As New SampleRun("input_options_almond.txt", SampleRun.Edit("i_option_dynamic,1", "i_option_dynamic,0", "out", "almond", "almond_rainfed", "input_options_simulation.txt"))
         Sets_nuts_from_the_second_year(Annual(run))
     End Sub
 End Class

@@ -2,8 +2,7 @@
 Public Class ManagementTests
 
     Private Shared Function Annual(run As SampleRun) As List(Of String())
-        Assert.True(run.ExitCode = 0, run.Output)
-        Assert.True(run.Finite("olive", "olive_managed"))
+        run.Assert_finished_without_NaN("olive", "olive_managed")
         Return run.Table("olive", "olive_managed", "output_growth_annual_olive_managed")
     End Function
 
@@ -21,8 +20,7 @@ Public Class ManagementTests
     <Fact>
     Public Sub Grass_grows_after_sowing_is_cut_at_mowing_and_dies_after_herbicide()
         Dim run As New SampleRun("input_options_olive_grass.txt")
-        Assert.True(run.ExitCode = 0, run.Output)
-        Assert.True(run.Finite("olive", "olive_grass"))
+        run.Assert_finished_without_NaN("olive", "olive_grass")
         Dim grass = run.Table("olive", "olive_grass", "output_grass_daily_olive_grass")
         Dim day = Function(d As String) grass.FindIndex(Function(r) r(0) = d) - 1
         Dim lai = SampleRun.Column(grass, "lai_grass")

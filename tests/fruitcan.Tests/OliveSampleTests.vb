@@ -1,4 +1,10 @@
-''' <summary>The olive sample of data/, started with no argument: input_options_run.txt.</summary>
+''' <summary>The olive sample of data/, started with no argument: input_options_run.txt. One run serves
+''' every class of the "olive" collection.</summary>
+<CollectionDefinition("olive")>
+Public Class OliveCollection
+    Implements ICollectionFixture(Of OliveRun)
+End Class
+
 Public Class OliveRun
     Public ReadOnly Run As New SampleRun("")
     Public Function Table(name As String) As List(Of String())
@@ -6,8 +12,8 @@ Public Class OliveRun
     End Function
 End Class
 
+<Collection("olive")>
 Public Class OliveSampleTests
-    Implements IClassFixture(Of OliveRun)
     Private ReadOnly olive As OliveRun
 
     Public Sub New(fixture As OliveRun)
@@ -78,8 +84,8 @@ Public Class OliveSampleTests
 End Class
 
 ''' <summary>Hedgerow orchards, sub-daily weather and irrigation, each against the rainfed olive sample.</summary>
+<Collection("olive")>
 Public Class OliveVariantTests
-    Implements IClassFixture(Of OliveRun)
     Private ReadOnly olive As OliveRun
 
     Public Sub New(fixture As OliveRun)
@@ -88,8 +94,7 @@ Public Class OliveVariantTests
 
     Private Shared Function Variant_run(work_dir As String, Optional edit As Action(Of String) = Nothing) As SampleRun
         Dim run As New SampleRun("input_options_" & work_dir & ".txt", edit)
-        Assert.True(run.ExitCode = 0, run.Output)
-        Assert.True(run.Finite("olive", work_dir), "NaN or Infinity in the outputs of " & work_dir)
+        run.Assert_finished_without_NaN("olive", work_dir)
         Return run
     End Function
 
@@ -108,7 +113,7 @@ Public Class OliveVariantTests
 
     <Fact>
     Public Sub Wrong_orchard_type_shows_a_message_and_ends()
-        Dim run As New SampleRun("", SampleRun.Edit("olive_rainfed", "input_orchard.txt", "spheroid", "cylinder"),
+        Dim run As New SampleRun("", SampleRun.Edit("spheroid", "cylinder", "out", "olive", "olive_rainfed", "input_orchard.txt"),
                                  Sub()
                                      Dim xdotool = Diagnostics.Process.Start("timeout", "60 xdotool search --sync --name ^fruitcan$ key --window %1 Return")
                                      xdotool.WaitForExit()
@@ -121,7 +126,7 @@ Public Class OliveVariantTests
     <Fact>
     Public Sub Sub_daily_weather_gives_the_daily_run_s_ET0_and_photosynthesis()
         Dim hourly = Variant_run("olive_subdaily")
-        Dim daily = Variant_run("olive_subdaily", SampleRun.Edit("", "input_options_olive_subdaily.txt", "example_station_hourly.csv", "example_station.csv"))
+        Dim daily = Variant_run("olive_subdaily", SampleRun.Edit("example_station_hourly.csv", "example_station.csv", "input_options_olive_subdaily.txt"))
         Dim table = Function(run As SampleRun, name As String) run.Table("olive", "olive_subdaily", name & "_olive_subdaily")
         Dim et0_h = SampleRun.Column(table(hourly, "output_water_daily"), "etopm")
         Dim et0_d = SampleRun.Column(table(daily, "output_water_daily"), "etopm")

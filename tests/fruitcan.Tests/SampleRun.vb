@@ -44,22 +44,22 @@ Public Class SampleRun
         Next
     End Sub
 
-    ''' <summary>Copies the folder of a run with the given edit of one of its input files.</summary>
-    Public Shared Function Edit(work_dir As String, file_name As String, old_text As String, new_text As String) As Action(Of String)
+    ''' <summary>An edit for the copied folder: replaces text in one file, named by its path parts below data/.</summary>
+    Public Shared Function Edit(old_text As String, new_text As String, ParamArray file_path As String()) As Action(Of String)
         Return Sub(folder)
-                   Dim name = Path.Combine(folder, "out", "olive", work_dir, file_name)
-                   If work_dir = "" Then name = Path.Combine(folder, file_name)
+                   Dim name = Path.Combine({folder}.Concat(file_path).ToArray())
                    File.WriteAllText(name, File.ReadAllText(name).Replace(old_text, new_text))
                End Sub
     End Function
 
-    ''' <summary>True when no output file of the run folder holds NaN or Infinity.</summary>
-    Public Function Finite(species As String, work_dir As String) As Boolean
-        Return Directory.GetFiles(Path.Combine(Folder, "out", species, work_dir), "output_*.csv").All(Function(f)
-                                                                                                          Dim text = File.ReadAllText(f)
-                                                                                                          Return Not text.Contains("NaN") And Not text.Contains("Infinity")
-                                                                                                      End Function)
-    End Function
+    ''' <summary>Asserts that the run ended normally and that no output file of its run folder holds NaN or Infinity.</summary>
+    Public Sub Assert_finished_without_NaN(species As String, work_dir As String)
+        Assert.True(ExitCode = 0, Output)
+        For Each f In Directory.GetFiles(Path.Combine(Folder, "out", species, work_dir), "output_*.csv")
+            Dim text = File.ReadAllText(f)
+            Assert.False(text.Contains("NaN") Or text.Contains("Infinity"), "NaN or Infinity in " & f)
+        Next
+    End Sub
 
     ''' <summary>The rows of an output file of the run folder, header first, split at the commas.</summary>
     Public Function Table(species As String, work_dir As String, name As String) As List(Of String())
