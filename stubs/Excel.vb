@@ -59,10 +59,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Me.sheet = sheet
         End Sub
 
-        Public Property Cells(RowIndex As Integer, ColumnIndex As Integer) As Object
-            Get
-                Return sheet.Cell(RowIndex, ColumnIndex).Value
-            End Get
+        Public WriteOnly Property Cells(RowIndex As Integer, ColumnIndex As Integer) As Object
             Set(value As Object)
                 Dim cell = sheet.Cell(RowIndex, ColumnIndex)
                 If TypeOf value Is String Then

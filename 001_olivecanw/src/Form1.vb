@@ -2,7 +2,6 @@ Public Class Form1
 
     ' Lists the station files of the weather folder under the current folder.
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        ListBox7.Items.Clear()
         For Each station As String In IO.Directory.GetFiles(CurDir() & "\weather")
             ListBox7.Items.Add(IO.Path.GetFileName(station))
         Next
