@@ -680,12 +680,13 @@ Partial Module Module1
 
         For i = 1 To n_zones
             dsum2 = 0
-            evap_zone = es_act(i)
+            For k = 1 To 1
+                vacio(k) = (swc(k, i) - ll(k) / 3) * dlayr(k) * 1000
+                dsum2 = dsum2 + vacio(k)
+            Next k
+            ' Evaporation takes no water below ll/3 of the top layer.
+            evap_zone = Min(es_act(i), dsum2)
             If evap_zone > 0.0 Then
-                For k = 1 To 1
-                    vacio(k) = (swc(k, i) - ll(k) / 3) * dlayr(k) * 1000
-                    dsum2 = dsum2 + vacio(k)
-                Next k
                 For k = 1 To 2
                     swc(k, i) = CSng(swc(k, i) - evap_zone * vacio(k) / dsum2 / 1000.0 / dlayr(k))
                 Next k

@@ -81,6 +81,17 @@ Public Class OliveSampleTests
         Assert.Equal(3, harvest_rows.Count)
         Assert.All(harvest_rows.Take(2), Sub(i) Assert.Contains(2.0, stage.Skip(i)))
     End Sub
+
+    <Fact>
+    Public Sub Dry_top_layer_evaporates_no_water_below_a_third_of_its_lower_limit()
+        Dim run As New SampleRun("", SampleRun.Edit(",0.26,", ",0.04,", "out", "olive", "olive_rainfed", "input_soil_init.txt"))
+        run.Assert_finished_without_NaN("olive", "olive_rainfed")
+        ' The header's names hold commas; the top layer of zones 1, 2 and 3 is in columns 1, 11 and 21.
+        Dim sw = run.Table("olive", "olive_rainfed", "output_soil_water_content_olive_sample").Skip(1)
+        For Each column In {1, 11, 21}
+            Assert.True(sw.Min(Function(r) Val(r(column))) > 0.04 - 0.000001, "column " & column)
+        Next
+    End Sub
 End Class
 
 ''' <summary>Hedgerow orchards, sub-daily weather and irrigation, each against the rainfed olive sample.</summary>
