@@ -735,7 +735,7 @@ Partial Module Module1
 
         delta_lai = gwleaf * sla
 
-        ' Logs to file 98 and halts when LAI passes 10.
+        ' Logs to the run's log (file 98) and halts under a debugger when LAI passes 10.
         If (lai > 10) Then
             WriteLine(98, i_year + n_year_init - 1, "simulation failed due to LAI > 10")
             Stop

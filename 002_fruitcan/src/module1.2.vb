@@ -314,6 +314,7 @@ Partial Module Module1
             End If
             xdate = xdate.AddDays(1)
         Loop
+        FileClose(98)
 
     End Sub
 
@@ -876,6 +877,9 @@ Partial Module Module1
     ''' file with the same run_name. The i_code_output index selects the file.
     ''' </summary>
     Sub create_output_files()
+
+        ' File 98 is the run's log, where a failed check such as LAI > 10 writes its line.
+        FileOpen(98, work_dir_complete & "\" & run_name & ".log", OpenMode.Output)
 
         If i_code_output(4) <> 0 Then
             Using myStreamWriter As System.IO.StreamWriter = New IO.StreamWriter(work_dir_complete & "\output_growth_annual_" & run_name & ".csv")

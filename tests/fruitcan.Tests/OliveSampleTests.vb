@@ -92,6 +92,16 @@ Public Class OliveSampleTests
             Assert.True(sw.Min(Function(r) Val(r(column))) > 0.04 - 0.000001, "column " & column)
         Next
     End Sub
+
+    <Fact>
+    Public Sub Canopy_past_LAI_10_is_logged_in_the_run_s_log_and_the_run_goes_on()
+        Dim run As New SampleRun("", SampleRun.Edit("lad,1.2", "lad,10", "out", "olive", "olive_rainfed", "input_tree_initial.txt"))
+        run.Assert_finished_without_NaN("olive", "olive_rainfed")
+        Assert.Equal(366 + 365 + 365, run.Table("olive", "olive_rainfed", "output_growth_daily_olive_sample").Count - 1)
+        Dim log = File.ReadAllLines(Path.Combine(run.Folder, "out", "olive", "olive_rainfed", "olive_sample.log"))
+        Assert.NotEmpty(log)
+        Assert.All(log, Sub(l) Assert.EndsWith(",""simulation failed due to LAI > 10""", l))
+    End Sub
 End Class
 
 ''' <summary>Hedgerow orchards, sub-daily weather and irrigation, each against the rainfed olive sample.</summary>
