@@ -297,7 +297,7 @@ Partial Module Module1
         Next
         If (lai_pruned > 0) Then
             For day As Integer = nlss + 1 To 1 Step -1
-                grolf(day) = grolf(day) * (1 - pruning_fraction)
+                grolf(day) = grolf(day) * (1 - fraction_cut)
             Next
         End If
 

@@ -7,10 +7,14 @@ Public Class ManagementTests
     End Function
 
     <Fact>
-    Public Sub Pruning_cuts_wood_in_its_years_and_thinning_keeps_its_share_of_fruit()
+    Public Sub Pruning_cuts_wood_and_leaf_growth_and_thinning_keeps_its_share_of_fruit()
         Dim managed = Annual(New SampleRun("input_options_olive_managed.txt"))
         Assert.Equal({0.0, 1.0, 1.0}, SampleRun.Column(managed, "pruning_wood").Select(Function(w) If(w > 10, 1.0, w)))
         Assert.All(SampleRun.Column(managed, "yield_fresh").Skip(1), Sub(v) Assert.True(v > 0))
+
+        ' A 25 % cut in February 2017 takes a quarter of last season's leaf growth, and so of 2017's fruit.
+        Dim unpruned = Annual(New SampleRun("input_options_olive_managed.txt", SampleRun.Edit("2017-02-15,25", "2017-02-15,0", "out", "olive", "olive_managed", "input_pruning.txt")))
+        Assert.InRange(SampleRun.Column(managed, "nfru")(1) / SampleRun.Column(unpruned, "nfru")(1), 0.74, 0.76)
 
         Dim unthinned = Annual(New SampleRun("input_options_olive_managed.txt", Sub(folder) File.WriteAllText(Path.Combine(folder, "out", "olive", "olive_managed", "input_thinning.txt"), "")))
         Dim kept = SampleRun.Column(managed, "nfru")(1) / SampleRun.Column(unthinned, "nfru")(1)
