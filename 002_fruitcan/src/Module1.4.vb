@@ -540,6 +540,9 @@ Partial Module Module1
         biomass_grass_dead = 0.0
         root_grass_dead = 0.0
         grass_exist = True
+        ' A sowing ends an earlier herbicide's kill.
+        herbicide_kill = False
+        factor_grass = grass_data("factor_grass")
 
     End Sub
 

@@ -31,12 +31,13 @@ Public Class ManagementTests
         Dim green = SampleRun.Column(grass, "lai_grass_green")
         Dim ep = SampleRun.Column(grass, "ep_grass_over_orchard")
         Dim biomass = SampleRun.Column(grass, "biomass_grass")
-        Dim sowing = day("10/15/2016"), mowing = day("04/10/2017"), herbicide = day("05/02/2017")
+        Dim sowing = day("10/15/2016"), mowing = day("04/10/2017"), herbicide = day("05/02/2017"), sowing_again = day("10/15/2017")
         Assert.Equal(0.0, lai(sowing))
         Assert.True(lai(sowing + 30) > 0.3 And ep(sowing + 30) > 0)
         Assert.True(biomass(mowing - 1) > 50)
         Assert.Equal(0.0, biomass(mowing))
         Assert.True(green(herbicide - 1) > 0.5)
-        Assert.All(green.Skip(herbicide), Sub(g) Assert.Equal(0.0, g))
+        Assert.All(green.Skip(herbicide).Take(sowing_again - herbicide), Sub(g) Assert.Equal(0.0, g))
+        Assert.True(green(sowing_again + 60) > 0.5, "the second sowing grows")
     End Sub
 End Class
