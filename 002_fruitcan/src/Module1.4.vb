@@ -263,7 +263,7 @@ Partial Module Module1
 
         ' Baseline for the next day's comparison.
         frac_area_wet_before = frac_area_wet
-        ' Irrigation is reset daily. Only sched_irrig or a programmed date sets it again.
+        ' Irrigation is reset daily. Only the season's refill, sched_irrig or a programmed date sets it again.
         riego = 0.0
 
         ' irrigation events and
@@ -272,10 +272,10 @@ Partial Module Module1
         If i_option_irrig <> 0 Then
 
             If i_option_irrig = 1 Then
-                If doy = i_start_irrig Then refill_soil_water()
                 If i_code_irrig(doy) = 1 Then
                     sched_irrig()
                 End If
+                If doy = i_start_irrig Then refill_soil_water()
             Else
                 If irrig_depth.ContainsKey(xdate) Then
                     riego = irrig_depth(xdate)
