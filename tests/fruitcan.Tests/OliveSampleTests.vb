@@ -168,13 +168,13 @@ Public Class OliveVariantTests
         Dim run = Variant_run(work_dir)
         Dim water = run.Table("olive", work_dir, "output_water_annual_" & work_dir)
         Assert.All(SampleRun.Column(water, "sum_irrigation"), Sub(v) Assert.True(v > 100))
-        Assert.Contains(SampleRun.Column(run.Table("olive", work_dir, "output_water_daily_" & work_dir), "riego"), Function(v) v > 0)
+        Dim daily = run.Table("olive", work_dir, "output_water_daily_" & work_dir)
+        Dim riego = SampleRun.Column(daily, "riego")
+        Assert.Contains(riego, Function(v) v > 0)
         Dim rainfed = SampleRun.Column(olive.Table("output_water_annual"), "sum_ep_tree").Sum()
         Assert.True(SampleRun.Column(water, "sum_ep_tree").Sum() > rainfed + 100)
         If work_dir = "olive_irrig_plan" Then
             ' i_start_irrig 121: the refill of the wetted zone is the season's first watering.
-            Dim daily = run.Table("olive", work_dir, "output_water_daily_" & work_dir)
-            Dim riego = SampleRun.Column(daily, "riego")
             For Each first_day In {"04/30/2016", "05/01/2017", "05/01/2018"}
                 Assert.True(riego(daily.FindIndex(Function(r) r(0) = first_day) - 1) > 5, first_day)
             Next
