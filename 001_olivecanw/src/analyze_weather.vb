@@ -572,7 +572,7 @@ Module analyze_weather
         d1 = 1.432788
         d2 = 0.189269
         d3 = 0.001308
-        If qv <= 0.5 Then w = Math.Sqrt(Math.Log(1 / qv ^ 2)) Else : w = Math.Sqrt(Math.Log(1 / (1 - qv) ^ 2))
+        If qv <= 0.5 Then w = Math.Sqrt(Math.Log(1 / qv ^ 2)) Else w = Math.Sqrt(Math.Log(1 / (1 - qv) ^ 2))
         xinv = w - (c0 + c1 * w + c2 * w ^ 2) / (1 + d1 * w + d2 * w ^ 2 + d3 * w ^ 3)
         If qv > 0.5 Then xinv = -xinv
         Return xinv
@@ -660,11 +660,11 @@ Module analyze_weather
     End Function
 
     Function Min(ByVal ZZ1 As Single, ByVal ZZ2 As Single) As Single
-        If ZZ1 < ZZ2 Then Min = ZZ1 Else : Min = ZZ2
+        If ZZ1 < ZZ2 Then Min = ZZ1 Else Min = ZZ2
     End Function
 
     Function Max(ByVal ZZ1 As Single, ByVal ZZ2 As Single) As Single
-        If ZZ1 < ZZ2 Then Max = ZZ2 Else : Max = ZZ1
+        If ZZ1 < ZZ2 Then Max = ZZ2 Else Max = ZZ1
     End Function
 
     ''' <summary>

@@ -97,4 +97,19 @@ Public Class WeatherAnalysisTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ET0_rises_slower_with_radiation_while_the_sky_clears()
+        ' Between a quarter and three quarters of the extraterrestrial radiation the cloud factor of the net
+        ' longwave loss grows with rs, taking back part of the shortwave gain; above three quarters it stays 1.
+        olivecan_w.analyze_weather.latitude_deg = 37.8
+        olivecan_w.analyze_weather.altitude = 200
+        Dim extra = olivecan_w.analyze_weather.RS_EXTRA(37.8, 172)
+        Dim et0 = Function(ratio As Single)
+                      Dim result As Single
+                      olivecan_w.analyze_weather.ET0_PM_FAO(172, 30, 15, ratio * extra, 2, 1.5, result)
+                      Return result
+                  End Function
+        Assert.True(et0(0.6) - et0(0.4) < 0.8 * (et0(1.0) - et0(0.8)))
+    End Sub
+
 End Class
