@@ -82,7 +82,7 @@ Module analyze_weather
             jdoy = xdate.Year
             jdoy1 = xdate.DayOfYear
             ' Every date from date_start to date_end must be a key in meteo_dict or the lookup
-            ' throws. Values are stored as text and converted to Single here.
+            ' throws. Values are stored as numbers read with Val.
             tmax_l = meteo_dict(xdate)("tmax")
             tmin_l = meteo_dict(xdate)("tmin")
             solar_rad = meteo_dict(xdate)("solrad")
@@ -159,9 +159,8 @@ Module analyze_weather
         For yr = int_ini To int_end
             jdoy = yr - int_ini + 1
             For ib As Integer = 1 To 52
-                ' Weeks whose mean temperature is zero or below are left out, the same as weeks
-                ' with no data.
-                If temp_a(jdoy, ib) > 0 Then
+                ' Weeks with no data keep a mean of exactly zero and are left out.
+                If temp_a(jdoy, ib) <> 0 Then
                     ntemp_a(ib) = ntemp_a(ib) + 1
                     tavav(ib) = tavav(ib) + temp_a(jdoy, ib)
                     tavavp(ib) = tavavp(ib) + temp_a(jdoy, ib) ^ 2
@@ -206,13 +205,13 @@ Module analyze_weather
             Selectionsort(U, 1, n_years)
             For ic = 1 To 9
                 ' Decile positions in the sorted rain totals. With 20 years, ic = 1..9 reads U(2),
-                ' U(4) ... U(18).
-                idx = Int(ic / 10 * n_years)
+                ' U(4) ... U(18). With fewer than ten years the lowest deciles read U(1).
+                idx = Max(Int(ic / 10 * n_years), 1)
                 pre_week(ib, ic) = U(idx)
             Next
         Next
 
-        ' The final year has no following year, so season n_years of meteo_a stays all zero.
+        ' The final year has no following year, so it starts no season.
         For yr = int_ini To int_end - 1
             jdoy = yr - int_ini + 1
             doy_ini = 235
@@ -245,6 +244,8 @@ Module analyze_weather
         Next
 
         ' The three tmin bands share lower bound -90 and have upper bounds 0, -2 and -4.
+        ' From here n_years counts the seasons, one fewer than the years.
+        n_years = n_years - 1
         For iz = 1 To 3
             For jdoy = 1 To n_years
                 yr = jdoy + int_ini - 1
@@ -328,9 +329,9 @@ Module analyze_weather
                         If Not (idx > nclass) Then
                             xstd = (xv + xstep / 2 - xmed) / xsd
                             normal_01(xstd, fdd)
-                            ' Turns the season index back into a day of year, wrapping past 365.
-                            ' doy_ini is the value left by the last season built above.
-                            doy_c = Int(xv + xstep / 2 + doy_ini)
+                            ' Turns the season index back into a day of year, wrapping past 365:
+                            ' index 1 is day doy_ini, the value left by the last season built above.
+                            doy_c = Int(xv + xstep / 2 + doy_ini - 1)
                             If doy_c > 365 Then doy_c = doy_c - 365
                             doy_class(it, idx) = doy_c
                             jdoy1 = doy_c
@@ -377,10 +378,10 @@ Module analyze_weather
                 Next
             End If
             For idx = 1 To 10
-                ' xz(iz, 1, ·) holds onset and xz(iz, 2, ·) end probabilities. Str writes a period
-                ' decimal and a leading space for non-negative numbers.
-                xz(iz, 1, idx) = Str(prob_class(1, idx))
-                xz(iz, 2, idx) = Str(prob_class(2, idx))
+                ' xz(iz, 1, ·) holds onset and xz(iz, 2, ·) end probabilities. Str writes the dates
+                ' with a leading space for non-negative numbers.
+                xz(iz, 1, idx) = prob_class(1, idx)
+                xz(iz, 2, idx) = prob_class(2, idx)
                 fecha(iz, 1, idx) = Str(day_class(1, idx)) & "/" & Str(month_class(1, idx))
                 fecha(iz, 2, idx) = Str(day_class(2, idx)) & "/" & Str(month_class(2, idx))
             Next
@@ -446,12 +447,12 @@ Module analyze_weather
                     num_elem(nj) = Val(col_line(nj))
                 Next
                 read_list(t_cont) = New System.Collections.Hashtable()
-                read_list(t_cont).Add("solrad", col_line(1))
-                read_list(t_cont).Add("tmax", col_line(2))
-                read_list(t_cont).Add("tmin", col_line(3))
-                read_list(t_cont).Add("rain", col_line(4))
-                read_list(t_cont).Add("wind", col_line(5))
-                read_list(t_cont).Add("vp", col_line(6))
+                read_list(t_cont).Add("solrad", num_elem(1))
+                read_list(t_cont).Add("tmax", num_elem(2))
+                read_list(t_cont).Add("tmin", num_elem(3))
+                read_list(t_cont).Add("rain", num_elem(4))
+                read_list(t_cont).Add("wind", num_elem(5))
+                read_list(t_cont).Add("vp", num_elem(6))
 
                 ' Add throws on a repeated date.
                 meteoDict.Add(s_date, read_list(t_cont))

@@ -25,7 +25,10 @@ Public Class WeatherAnalysisTests
             Next
         Next
         Dim previous = Directory.GetCurrentDirectory()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
         Directory.SetCurrentDirectory(work)
+        ' A culture with comma decimals: the station's period decimals and the probabilities must keep their value.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         Try
             Dim form = olivecan_w.My.MyProject.Forms.Form1
             form.Show()
@@ -36,6 +39,7 @@ Public Class WeatherAnalysisTests
             olivecan_w.analyze_weather.Main()
             form.Close()
         Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
             Directory.SetCurrentDirectory(previous)
         End Try
 
@@ -43,11 +47,12 @@ Public Class WeatherAnalysisTests
         Dim years = days.Select(Function(d) d.Item1).Distinct().OrderBy(Function(y) y).ToList()
         Using book As New XLWorkbook(Path.Combine(work, "weather_analysis", "example_station_out.xlsx"))
             ' Frost onset and end classes for the three bands (0, -2 and -4 C): dates as day/month text, onset
-            ' probabilities rising and end probabilities falling, both up to the share of seasons with frost.
+            ' probabilities rising and end probabilities falling, both up to the share of seasons with frost. The
+            ' final year starts no season.
             Dim frost = book.Worksheet("frostout")
             Dim seasons_below_4 = Enumerable.Range(0, years.Count - 1).Count(Function(i) days.Any(Function(d) d.Item5 <= -4 AndAlso
                 ((d.Item1 = years(i) AndAlso d.Item2 >= 235) Or (d.Item1 = years(i) + 1 AndAlso d.Item2 < 235))))
-            Assert.InRange(frost.Cell(15, 10).GetDouble(), 99.6 * seasons_below_4 / years.Count, 99.7 * seasons_below_4 / years.Count)
+            Assert.InRange(frost.Cell(15, 10).GetDouble(), 99.6 * seasons_below_4 / (years.Count - 1), 99.7 * seasons_below_4 / (years.Count - 1))
             For b = 0 To 2
                 Dim band = b
                 Dim onset = Enumerable.Range(6, 10).Select(Function(r) frost.Cell(r, 2 + 4 * band).GetDouble()).ToList()
@@ -84,11 +89,11 @@ Public Class WeatherAnalysisTests
                 ' Days with ET0 at or below 0 leave the temperature mean: none from March to October.
                 Dim margin = If(w >= 12 And w <= 44, 0.05, 1.0)
                 Assert.InRange(temperature.Cell(w + 5, 2).GetDouble(), in_week.Average(Function(d) d.Item4) - margin, in_week.Average(Function(d) d.Item4) + margin)
-                ' Rain deciles: decile k is the Int(k / 10 * years)-th smallest weekly total (0 below the first).
+                ' Rain deciles: decile k is the Int(k / 10 * years)-th smallest weekly total, at least the first.
                 Dim totals = years.Select(Function(y) in_week.Where(Function(d) d.Item1 = y).Sum(Function(d) d.Item3)).OrderBy(Function(x) x).ToList()
                 For k = 1 To 9
                     Dim idx = Int(k / 10 * years.Count)
-                    Dim expected = If(idx = 0, 0, totals(idx - 1))
+                    Dim expected = totals(Math.Max(idx, 1) - 1)
                     Assert.InRange(rain.Cell(w + 5, 1 + k).GetDouble(), expected - 0.01, expected + 0.01)
                 Next
             Next
