@@ -124,15 +124,14 @@ Partial Module Module1
                 For j = 1 To nvars
                     v(j) = Val(values(j))
                 Next j
-                ' The hashtables store the raw text fields, so readers of meteo_dict must convert
-                ' them to numbers themselves.
+                ' The hashtables store the fields as the numbers Val reads, whatever the culture.
                 hashReader(n) = New Hashtable()
-                hashReader(n).Add("solrad", values(1))
-                hashReader(n).Add("tmax", values(2))
-                hashReader(n).Add("tmin", values(3))
-                hashReader(n).Add("rain", values(4))
-                hashReader(n).Add("wind", values(5))
-                hashReader(n).Add("vp", values(6))
+                hashReader(n).Add("solrad", Val(values(1)))
+                hashReader(n).Add("tmax", Val(values(2)))
+                hashReader(n).Add("tmin", Val(values(3)))
+                hashReader(n).Add("rain", Val(values(4)))
+                hashReader(n).Add("wind", Val(values(5)))
+                hashReader(n).Add("vp", Val(values(6)))
                 ' Dictionary.Add throws on a repeated date, so every timestamp in the file must be
                 ' unique.
                 dailyWeather.Add(d1, hashReader(n))
@@ -172,9 +171,9 @@ Partial Module Module1
             Dim keyval() As String = keyvalJoined.Split(","c)
             str_var = Trim(keyval(0))
             str_val = Trim(keyval(1))
-            ' grass_data must already exist, and the text value is converted to Single using the
-            ' current culture.
-            grass_data.Add(str_var, str_val)
+            ' grass_data must already exist, and Val reads the text value with a dot decimal
+            ' whatever the culture.
+            grass_data.Add(str_var, Val(str_val))
         Next i
 
         ' A missing parameter name throws KeyNotFoundException.

@@ -23,14 +23,14 @@ Partial Module Module1
             orchard_data.Add(str1, str2)
         Next i
 
-        latitude_deg = CSng(orchard_data("latitude_deg"))
-        altitude = CSng(orchard_data("altitude"))
-        ddx = CSng(orchard_data("ddx"))
-        ddy = CSng(orchard_data("ddy"))
-        Ca = CSng(orchard_data("ca"))
+        latitude_deg = CSng(Val(orchard_data("latitude_deg")))
+        altitude = CSng(Val(orchard_data("altitude")))
+        ddx = CSng(Val(orchard_data("ddx")))
+        ddy = CSng(Val(orchard_data("ddy")))
+        Ca = CSng(Val(orchard_data("ca")))
         I_soilh = CInt(orchard_data("i_soilh"))
-        frac_area_wet_root_max = CSng(orchard_data("frac_area_wet_root_max"))
-        row_orien = CSng(orchard_data("row_orien"))
+        frac_area_wet_root_max = CSng(Val(orchard_data("frac_area_wet_root_max")))
+        row_orien = CSng(Val(orchard_data("row_orien")))
         orchard_type = orchard_data("orchard_type")
 
         'read simulation data
@@ -44,8 +44,7 @@ Partial Module Module1
         Next i
         date_start = CDate(simulation_data("date_start"))
         date_end = CDate(simulation_data("date_end"))
-        ' Val returns 0 for text that does not start with a number, whereas the CSng calls above
-        ' throw.
+        ' Val returns 0 for text that does not start with a number.
         n_period_day = CInt(Val(simulation_data("n_period_day")))
         i_option_phenol = CInt(Val(simulation_data("i_option_phenol")))
         i_option_dynamic = CInt(Val(simulation_data("i_option_dynamic")))

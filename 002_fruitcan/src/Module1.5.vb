@@ -141,16 +141,15 @@ Partial Module Module1
         Next
 
         ' cargar variables planificacion riego
-        i_start_irrig = irrig_plan_data("i_start_irrig")
-        ' These values are assigned from text without Val, so any numeric conversion follows VB's
-        ' current-culture rules rather than Val's fixed dot decimal.
-        i_end_irrig = irrig_plan_data("i_end_irrig")
-        irrig_int = irrig_plan_data("irrig_int")
-        n_duration = irrig_plan_data("n_duration")
-        i_option_sched = irrig_plan_data("i_option_sched")
-        frac_supply = irrig_plan_data("frac_supply")
-        fixed_depth = irrig_plan_data("fixed_depth")
-        frac_area_wet = irrig_plan_data("frac_area_wet")
+        ' Val reads the dot decimal whatever the culture.
+        i_start_irrig = Val(irrig_plan_data("i_start_irrig"))
+        i_end_irrig = Val(irrig_plan_data("i_end_irrig"))
+        irrig_int = Val(irrig_plan_data("irrig_int"))
+        n_duration = Val(irrig_plan_data("n_duration"))
+        i_option_sched = Val(irrig_plan_data("i_option_sched"))
+        frac_supply = Val(irrig_plan_data("frac_supply"))
+        fixed_depth = Val(irrig_plan_data("fixed_depth"))
+        frac_area_wet = Val(irrig_plan_data("frac_area_wet"))
 
         Dim i As Integer
         ' All flags are reset before marking; day 366 is never flagged.
@@ -307,12 +306,12 @@ Partial Module Module1
         Next
         ' Assigned from text without Val, unlike the other readers, so conversion follows
         ' current-culture rules.
-        pc_g_fruit_med = partition_data("pc_g_fruit_med")
-        pc_g_leaf = partition_data("pc_g_leaf")
-        pc_g_fine_root = partition_data("pc_g_fine_root")
-        pc_g_stem = partition_data("pc_g_stem")
-        pc_g_root = partition_data("pc_g_root")
-        pc_g_branch = partition_data("pc_g_branch")
+        pc_g_fruit_med = Val(partition_data("pc_g_fruit_med"))
+        pc_g_leaf = Val(partition_data("pc_g_leaf"))
+        pc_g_fine_root = Val(partition_data("pc_g_fine_root"))
+        pc_g_stem = Val(partition_data("pc_g_stem"))
+        pc_g_root = Val(partition_data("pc_g_root"))
+        pc_g_branch = Val(partition_data("pc_g_branch"))
     End Sub
 
     Public Sub read_parameters_pollinator()

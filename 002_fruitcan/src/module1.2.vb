@@ -260,18 +260,18 @@ Partial Module Module1
 
 
             If harvest_dict.ContainsKey(xdate) Then
-                pc_harvest = harvest_dict.Item(xdate)
+                pc_harvest = Val(harvest_dict.Item(xdate))
                 Call harvest()
             End If
 
             If thinning_dict.ContainsKey(xdate) Then
-                f_fruit_after_thinning = thinning_dict.Item(xdate)
+                f_fruit_after_thinning = Val(thinning_dict.Item(xdate))
                 ' The thinning value is the percentage of fruit kept: 80 keeps 80% of n_fruit.
                 n_fruit = n_fruit * f_fruit_after_thinning / 100
             End If
 
             If pruning_dict.ContainsKey(xdate) Then
-                pelu = pruning_dict.Item(xdate)
+                pelu = Val(pruning_dict.Item(xdate))
                 Call pruning(pelu)
             End If
 

@@ -181,3 +181,6 @@ Public Class OliveVariantTests
         End If
     End Sub
 End Class
+            ' Under a culture with comma decimals the plan's 0.7 and 0.25 keep their value.
+            Dim comma As New SampleRun("input_options_olive_irrig_plan.txt", culture:="es_ES.UTF-8")
+            Assert.Equal(riego, SampleRun.Column(comma.Table("olive", work_dir, "output_water_daily_" & work_dir), "riego"))

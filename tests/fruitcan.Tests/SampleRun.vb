@@ -7,7 +7,7 @@ Public Class SampleRun
     Public ReadOnly ExitCode As Integer
     Public ReadOnly Output As String
 
-    Public Sub New(options_file As String, Optional edit As Action(Of String) = Nothing, Optional answer As Action = Nothing)
+    Public Sub New(options_file As String, Optional edit As Action(Of String) = Nothing, Optional answer As Action = Nothing, Optional culture As String = Nothing)
         Folder = Path.Combine(Path.GetTempPath(), "fruitcan_" & Guid.NewGuid().ToString("N"))
         CopyFolder(DataFolder(), Folder)
         If edit IsNot Nothing Then edit(Folder)
@@ -17,6 +17,10 @@ Public Class SampleRun
         start.RedirectStandardOutput = True
         start.RedirectStandardError = True
         start.EnvironmentVariables("MONO_IOMAP") = "all"
+        If culture IsNot Nothing Then
+            start.EnvironmentVariables("LANG") = culture
+            start.EnvironmentVariables("LC_ALL") = culture
+        End If
         Using p = Diagnostics.Process.Start(start)
             Dim err = p.StandardError.ReadToEndAsync()
             If answer IsNot Nothing Then answer()
