@@ -622,7 +622,7 @@ Partial Module Module1
                 gcbranch = 0
                 gccroots = 0
                 'all the c of the trunk (goes to reserve) if during the winter. I think a default allocation must exist also for older trunks. 
-                c_reserve_gluc += c_supply_gluc_rem * 0.5
+                ' The other half reaches the reserve below, as the supply the sinks leave.
                 gcroots = c_supply_gluc_rem * 0.25
                 gccroots = c_supply_gluc_rem * 0.25 'To resprout of stumps or pruned in olive, for example.
             End If
@@ -645,7 +645,7 @@ Partial Module Module1
             Dim respa_s As Single = gcstem * (1 - ratio_dm_gl_stem)
             Dim respa_l As Single = gcleaf * (1 - ratio_dm_gl_leaf)
             Dim respa_b As Single = gcbranch * (1 - ratio_dm_gl_branch)
-            Dim respb_c As Single = gccroots * (1 - ratio_dm_gl_stem)
+            Dim respb_c As Single = gccroots * (1 - ratio_dm_gl_branch)
             Dim respb_r As Single = gcroots * (1 - ratio_dm_gl_fine_root)
             resp_g_above = respa_f + respa_s + respa_l + respa_b
 

@@ -169,7 +169,7 @@ Partial Module Module1
             growth_stem = gcstem * (1 - ratio_dm_gl_stem)
             resp_leaves = gcleaf * (1 - ratio_dm_gl_leaf)
             resp_branch = gcbranch * (1 - ratio_dm_gl_branch)
-            growth_coarse_root = gccroots * (1 - ratio_dm_gl_stem)
+            growth_coarse_root = gccroots * (1 - ratio_dm_gl_branch)
             resp_fine_root = growth_fine_root * (1 - ratio_dm_gl_fine_root)
             resp_g_above = resp_fruit + growth_stem + resp_leaves + resp_branch
             resp_g_below = growth_coarse_root + resp_fine_root
@@ -310,7 +310,7 @@ Partial Module Module1
             gcx = resp_m_prev - c_supply_gluc
             If (gcx < c_reserve_gluc) Then
                 c_reserve_gluc = c_reserve_gluc - gcx
-                resp_m = gcx
+                resp_m = resp_m_prev
             Else
                 resp_m = c_supply_gluc + c_reserve_gluc
                 ' Example: resp_m_prev 1.0, supply 0.3 and reserve 0.2 give resp_m 0.5, so both
