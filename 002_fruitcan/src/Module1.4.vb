@@ -568,7 +568,7 @@ Partial Module Module1
             lai_grass_green = lai_grass
         Else
             If sum_tt_grass < tt_grass_senes_end Then
-                lai_grass_senesc = lai_grass * (tt_grass_growth_end - sum_tt_grass) / (tt_grass_senes_end - tt_grass_senes_start)
+                lai_grass_senesc = lai_grass * (sum_tt_grass - tt_grass_senes_start) / (tt_grass_senes_end - tt_grass_senes_start)
                 lai_grass_green = lai_grass - lai_grass_senesc
             Else
                 lai_grass_senesc = lai_grass
@@ -600,7 +600,7 @@ Partial Module Module1
         Next k
 
         prof_g_ms = prof_g_ma
-        prof_g_mm = k
+        prof_g_mm = min(k, n_layer)
 
         swf0 = asw_g / asw_s
         ' Below 0.3 relative available water, swf1 falls linearly. E.g. 0.15 gives 0.5.

@@ -59,8 +59,10 @@ Partial Module Module1
             ' amax is the surface value of a triangular profile that falls to zero at sum_width,
             ' with area 0.5 * amax * sum_width = root_grass_dead.
             amax = root_grass_dead * 2 / sum_width
+            ' neta is the profile at the middle of each layer: half the layer above and half this
+            ' one further down (dlayr(0) is 0).
             neta = amax : For zone = 1 To max_layer
-                neta -= dlayr(zone) / 2 * amax / sum_width
+                neta -= (dlayr(zone - 1) + dlayr(zone)) / 2 * amax / sum_width
                 biomass_root_dead_rate(zone) = dlayr(zone) * neta / (0.5 * amax * sum_width) * root_grass_dead
             Next zone
         End If
@@ -85,6 +87,8 @@ Partial Module Module1
                 End If
             Next zone
         Next soil_component
+        ' Dead grass and roots from mowing or herbicide enter the pools once.
+        biomass_grass_dead = 0 : root_grass_dead = 0
 
         t_soil = 0.5 * (tmax + tmin)
         ' Q10 response. With q10_dec 2 and t_ref_dec 20, a mean soil temperature of 30 gives 2,

@@ -495,8 +495,6 @@ Partial Module Module1
         biomass_grass_dead = biomass_grass
         root_grass_dead = 0.3 * biomass_grass
         biomass_grass = 0
-        biomass_grass_dead = 0
-        root_grass_dead = 0
         lai_grass = 0
         lai_grass_green = 0
         lai_grass_senesc = 0
