@@ -626,7 +626,7 @@ Partial Module Module1
         ' Coarse roots keep up to four years. Example: age 7 makes 4/7 of wcroots active, with
         ' gro_croots(2..5) each wcroots / 7.
         For i = 2 To age_4 + 1
-            gro_croots(i) = wcroots * age_4 / age / 4
+            gro_croots(i) = wcroots * age_4 / age / age_4
         Next
 
         wcroots_active = wcroots * age_4 / age
@@ -737,7 +737,7 @@ Partial Module Module1
         ' gro_root initial values
         If age > 4 Then
             ' Same rule for roots with a threshold of 4. Example: age 6 gives wcroots_active =
-            ' wcroots / 6 and gro_croots(2) = wcroots / 24.
+            ' wcroots / 6, all in gro_croots(2).
             age_4 = 1
             age_5 = age - 1
         Else
@@ -758,7 +758,7 @@ Partial Module Module1
 
         gro_croots(1) = 0
         For i = 2 To age_4 + 1
-            gro_croots(i) = wcroots * age_4 / age / 4
+            gro_croots(i) = wcroots * age_4 / age / age_4
         Next
 
         wcroots_active = wcroots * age_4 / age
