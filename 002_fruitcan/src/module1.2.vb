@@ -345,17 +345,18 @@ Partial Module Module1
         Next j_hour
 
         ' For grapevine and olive, pollen hours are all sunlit hours, whatever the wind, radiation
-        ' or humidity.
+        ' or humidity: n_days counts them in hours, so times base gives periods.
         If name_species = "grapevine" Or name_species = "olive" Then
-            pollen_j_day = n_days
+            pollen_j_day = n_days * base
         End If
 
 
-        ' Rain above 20 removes the day's contribution, and rain of 10 or less keeps all of it.
+        ' Rain above 20 removes the day's contribution, rain of 10 or less keeps all of it, and
+        ' between the two the share falls linearly.
         If rain > 20 Then
             effective_rain = 0
         ElseIf rain > 10 Then
-            effective_rain = (rain - 10) / 20
+            effective_rain = 1 - (rain - 10) / 10
         Else
             effective_rain = 1
         End If
