@@ -551,9 +551,9 @@ Partial Module Module1
         precip_soil = rain - prei
 
         Dim ecr As Single
-        ' The energy term comes from intercepted water, for example prei = 1.4 gives about 13.4.
-        ' It is only accumulated here and drives tillage settling in cncalc.
-        ecr = 6.82 * prei ^ 1.998
+        ' The energy term comes from the rain that reaches the soil, for example 1.4 mm gives
+        ' about 13.4. It is only accumulated here and drives tillage settling in cncalc.
+        ecr = 6.82 * precip_soil ^ 1.998
 
         cum_ecr = cum_ecr + ecr
 

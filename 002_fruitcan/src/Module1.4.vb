@@ -738,7 +738,7 @@ Partial Module Module1
                 'soil evaporation depends on the soil cover
                 If j = 3 Then rs_dh = CSng(rs_dh * Exp(-0.4 * lai_grass))
 
-                r1 = CSng(3.5 * ((sat(j) / swc(j, 1)) ^ 2.3) + 33.5)
+                r1 = CSng(3.5 * ((sat(1) / swc(1, j)) ^ 2.3) + 33.5)
                 r2 = CSng(1.0 / r1)
                 ebp2a(j) = CSng((delta(tairh) * rs_dh + 1200.0 * vpd * conv) / (delta(tairh) + gamma * (1 + conv / r2)))
                 'el gamma_star definido por raupach no es consistente con el penman-monteith original

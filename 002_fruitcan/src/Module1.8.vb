@@ -137,7 +137,7 @@ Partial Module Module1
         For ihora = 1 To n_period_day
             ' cálculo de u2
             Tpen2 = (tair_h(ihora) - meteo_dict(xdate).Item("tmin")) / (delta_t_wind)
-            u2_h(ihora) = deltaU2_b + Tpen2 * deltau2_hora / delta_t_wind
+            u2_h(ihora) = deltaU2_b + Tpen2 * deltau2_hora
             u2_day = u2_day + u2_h(ihora) / n_period_day
             ' Vapour pressure is held at emedio all day, so the daytime deficit varies only
             ' through es(tair).
@@ -282,7 +282,7 @@ Partial Module Module1
         For ihora = 1 To n_period_day
             ' cálculo de u2
             Tpen2 = (tair_h(ihora) - meteo_dict(xdate).Item("tmin")) / (delta_t_wind)
-            u2_h(ihora) = deltaU2_b + Tpen2 * deltau2_hora / delta_t_wind
+            u2_h(ihora) = deltaU2_b + Tpen2 * deltau2_hora
             u2_day = u2_day + u2_h(ihora) / n_period_day
 
             e_h(ihora) = emedio
@@ -679,9 +679,14 @@ Partial Module Module1
         ' fraccion de absorcion de cada capa y zona
         For i = 1 To n_layer
             For j = 1 To n_zones
-                ' Each cell's share of the total conductance; over rooted cells the shares sum to
-                ' 1.
-                fraction_uptake(i, j) = 1 / sum_conduc / (r_soil_root(i, j) + r_radial(i, j) + r_root_dry)
+                ' Each rooted cell's share of the total conductance, with its own dry-root
+                ' resistance; the shares sum to 1, and cells without roots take none.
+                If rlv(i, j) <> 0 Then
+                    r_root_dry = r_soil_root_dry / (rlv(i, j) * dlayr(i) * frac_area(j))
+                    fraction_uptake(i, j) = 1 / sum_conduc / (r_soil_root(i, j) + r_radial(i, j) + r_root_dry)
+                Else
+                    fraction_uptake(i, j) = 0
+                End If
             Next
         Next
 
