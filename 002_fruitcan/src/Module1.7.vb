@@ -400,7 +400,7 @@ Sub annual_ratios()
         ElseIf temp_air < tx3 Then
             t_trap = 1
         Else
-            t_trap = 1 - (temp_air - tx3) / (tx4 - tx3)
+            t_trap = max(0, 1 - (temp_air - tx3) / (tx4 - tx3))
         End If
     End Function
 

@@ -97,14 +97,13 @@ Partial Module Module1
 
             If tmax > 35 Then
                 ' The factor falls linearly from 1 at 35 C to 0 at 45 C, so tmax = 40 gives 0.5.
-                ' t_factor_nfruit is multiplied, not assigned, so it accumulates across days until
-                ' the caller resets it.
                 temp_factor = 1 - (tmax - 35) / 10
             End If
 
-            t_factor_nfruit = t_factor_nfruit * temp_factor
-
         End If
+        ' t_factor_nfruit is multiplied, not assigned, so it accumulates across days until the
+        ' caller resets it.
+        t_factor_nfruit = t_factor_nfruit * temp_factor
     End Sub
     Private Function ep_pot_day(ByVal rs_day)
         ep_pot_day = 37080.0 * qd * rs_day / (beta1 + beta2 * vpd_dayt) * vpd_dayt / patm
@@ -404,9 +403,9 @@ Partial Module Module1
                     S9 = -((-S12) ^ (1.0 / 3.0))
                 End If
 
-                XR1 = 2.0 * S12
-                XR2 = -S12
-                XR3 = -S12
+                XR1 = 2.0 * S9
+                XR2 = -S9
+                XR3 = -S9
                 INDIKA = 3
             Else
 
@@ -749,12 +748,16 @@ Partial Module Module1
         Dim temp_f_stage_dtts(7) As Single
         Dim temp_v_stage_dtts(7) As Single
 
-        ' Only indices 1 to 5 are filled. The array bounds are 0 to 7.
+        ' Only indices 1 to 5 of the fruit stages and 1 to 3 of the leaf stages are filled, as in
+        ' phenol. The array bounds are 0 to 7.
         temp_f_stage_dtts(1) = tt_budbreak
         temp_f_stage_dtts(2) = tt_flower_start
         temp_f_stage_dtts(3) = tt_flower_end
         temp_f_stage_dtts(4) = tt_fruit_start
         temp_f_stage_dtts(5) = tt_fruit_end
+        temp_v_stage_dtts(1) = tt_start_leaf
+        temp_v_stage_dtts(2) = tt_end_leaf
+        temp_v_stage_dtts(3) = tt_leaf_aging
 
         'Pettenkofer (1854) was the first to observe that autumn trees 
         'begin to lose their leaves when the average air temperature falls below 5°C and do not resume growth until air temperature consistently exceeds 5°C. 
