@@ -39,5 +39,13 @@ Public Class ManagementTests
         Assert.True(green(herbicide - 1) > 0.5)
         Assert.All(green.Skip(herbicide).Take(sowing_again - herbicide), Sub(g) Assert.Equal(0.0, g))
         Assert.True(green(sowing_again + 60) > 0.5, "the second sowing grows")
+
+        ' Mown grass enters the soil pools once, so heterotrophic respiration does not keep climbing after it.
+        Dim resp_h = SampleRun.Column(run.Table("olive", "olive_grass", "output_co2_flux_olive_grass"), "co2_resp_h")
+        Assert.True(resp_h(mowing + 10) < 2 * resp_h(mowing + 1))
+        ' The herbicide's dead grass and roots reach the pools as those of a mowing on the same day would.
+        Dim mown As New SampleRun("input_options_olive_grass.txt", SampleRun.Edit("2017-05-02,herbicide", "2017-05-02,mowing", "out", "olive", "olive_grass", "input_grass_dates.txt"))
+        Dim resistant = Function(r As SampleRun) SampleRun.Column(r.Table("olive", "olive_grass", "output_carbon_storage_olive_grass"), "c_resistant")(1)
+        Assert.InRange(resistant(run), resistant(mown) - 1, resistant(mown) + 1)
     End Sub
 End Class

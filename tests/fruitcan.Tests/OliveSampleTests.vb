@@ -83,6 +83,53 @@ Public Class OliveSampleTests
     End Sub
 
     <Fact>
+    Public Sub Reserve_gets_half_the_supply_without_leaves_and_pays_the_respiration_photosynthesis_cannot()
+        Dim daily = olive.Table("output_growth_daily")
+        Dim veg = SampleRun.Column(olive.Table("output_phenology_daily"), "veg_stage")
+        Dim gross = SampleRun.Column(daily, "gross_phot")
+        Dim resp = SampleRun.Column(daily, "resp_m")
+        Dim reserve = SampleRun.Column(daily, "c_reserve_gluc")
+        ' Without leaf growth half the supply left after respiration goes to the reserve and half to the roots,
+        ' which hand their fine-root quarter back when they cannot grow; a reserve below its critical level
+        ' first takes a fifth. At most 0.2 + 0.8 * 0.75 of the supply.
+        Dim leafless = Enumerable.Range(1, veg.Length - 1).Where(Function(i) veg(i) = 0 And gross(i) > resp(i)).ToList()
+        Assert.NotEmpty(leafless)
+        Assert.All(leafless, Sub(i) Assert.True(reserve(i) - reserve(i - 1) <= 0.8 * (gross(i) - resp(i)) + 0.01, daily(i + 1)(0)))
+        ' On dry summer days maintenance respiration exceeds photosynthesis and the reserve pays the rest.
+        Dim short_days = Enumerable.Range(1, veg.Length - 1).Where(Function(i) resp(i) > gross(i)).ToList()
+        Assert.NotEmpty(short_days)
+        Assert.All(short_days, Sub(i) Assert.True(reserve(i) < reserve(i - 1), daily(i + 1)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub Pollen_hours_are_the_sunlit_hours_halved_by_15_mm_of_rain_against_10_whatever_the_step()
+        Dim dry As New SampleRun("", SampleRun.Weather("example_station.csv", 4, "10.0"))
+        Dim wet As New SampleRun("", Sub(folder)
+                                         SampleRun.Weather("example_station.csv", 4, "15.0")(folder)
+                                         SampleRun.Edit("n_period_day,24", "n_period_day,48", "out", "olive", "olive_rainfed", "input_options_simulation.txt")(folder)
+                                     End Sub)
+        dry.Assert_finished_without_NaN("olive", "olive_rainfed")
+        wet.Assert_finished_without_NaN("olive", "olive_rainfed")
+        Dim hours = Function(run As SampleRun) SampleRun.Column(run.Table("olive", "olive_rainfed", "output_growth_annual_olive_sample"), "n_hours_pollen")
+        For y = 0 To 2
+            Assert.InRange(hours(wet)(y) / hours(dry)(y), 0.45, 0.55)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Two_year_old_tree_loses_its_older_coarse_root_class_in_the_third_year()
+        Dim run As New SampleRun("", SampleRun.Edit("age,15", "age,2", "out", "olive", "olive_rainfed", "input_tree_initial.txt"))
+        run.Assert_finished_without_NaN("olive", "olive_rainfed")
+        Dim daily = run.Table("olive", "olive_rainfed", "output_growth_daily_olive_sample")
+        Dim total = SampleRun.Column(daily, "wcroots")
+        Dim active = SampleRun.Column(daily, "wcroots_active")
+        ' Each of the two yearly classes holds half the initial coarse roots; the older one dies back in 2018.
+        Dim start_2018 = daily.FindIndex(Function(r) r(0) = "01/01/2018") - 1
+        Dim dead_2018 = (total.Last() - active.Last()) - (total(start_2018 - 1) - active(start_2018 - 1))
+        Assert.InRange(dead_2018, 0.45 * total(0), 0.55 * total(0))
+    End Sub
+
+    <Fact>
     Public Sub Dry_top_layer_evaporates_no_water_below_a_third_of_its_lower_limit()
         Dim run As New SampleRun("", SampleRun.Edit(",0.26,", ",0.04,", "out", "olive", "olive_rainfed", "input_soil_init.txt"))
         run.Assert_finished_without_NaN("olive", "olive_rainfed")
@@ -178,9 +225,9 @@ Public Class OliveVariantTests
             For Each first_day In {"04/30/2016", "05/01/2017", "05/01/2018"}
                 Assert.True(riego(daily.FindIndex(Function(r) r(0) = first_day) - 1) > 5, first_day)
             Next
-        End If
-    End Sub
-End Class
             ' Under a culture with comma decimals the plan's 0.7 and 0.25 keep their value.
             Dim comma As New SampleRun("input_options_olive_irrig_plan.txt", culture:="es_ES.UTF-8")
             Assert.Equal(riego, SampleRun.Column(comma.Table("olive", work_dir, "output_water_daily_" & work_dir), "riego"))
+        End If
+    End Sub
+End Class

@@ -65,6 +65,19 @@ Public Class SampleRun
         Next
     End Sub
 
+    ''' <summary>An edit for the copied folder: sets one column of every row of a weather file to a value.</summary>
+    Public Shared Function Weather(file_name As String, column As Integer, value As String) As Action(Of String)
+        Return Sub(folder)
+                   Dim name = Path.Combine(folder, "weather", file_name)
+                   Dim lines = File.ReadAllLines(name)
+                   File.WriteAllLines(name, lines.Take(1).Concat(lines.Skip(1).Select(Function(l)
+                                                                                           Dim v = l.Split(","c)
+                                                                                           v(column) = value
+                                                                                           Return String.Join(",", v)
+                                                                                       End Function)))
+               End Sub
+    End Function
+
     ''' <summary>The rows of an output file of the run folder, header first, split at the commas.</summary>
     Public Function Table(species As String, work_dir As String, name As String) As List(Of String())
         Dim file_name = Path.Combine(Folder, "out", species, work_dir, name & ".csv")
