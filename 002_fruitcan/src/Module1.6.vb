@@ -376,29 +376,29 @@ Partial Module Module1
                 If (v_stage = 3) Then v_stage = 0
             End If
         ElseIf (f_stage = 1) Then
-            If (sumdtt_fstage(1) > Val(phenology_data.Item("tt_budbreak"))) Then
+            If (sumdtt_fstage(1) > tt_budbreak) Then
                 f_stage = 2 : sumdtt_fstage(1) = 0 : sumttr = 0.0
                 factor_aging = 1
                 fstage(iyearsim, f_stage) = xdate 'budbreak
             End If
         ElseIf (f_stage = 2) Then
-            If (sumdtt_fstage(2) > Val(phenology_data.Item("tt_flower_start"))) Then
+            If (sumdtt_fstage(2) > tt_flower_start) Then
                 f_stage = 3 : sumdtt_fstage(2) = 0
                 If (flower_status = True) Then fstage(iyearsim, f_stage) = xdate Else fstage(iyearsim, f_stage) = Nothing 'flower stated with date otherwise 1/1 is writen as a date and it should not
                 n_hours_pollen = 0
             End If
         ElseIf (f_stage = 3) Then
-            If (sumdtt_fstage(3) > Val(phenology_data.Item("tt_flower_end"))) Then
+            If (sumdtt_fstage(3) > tt_flower_end) Then
                 f_stage = 4 : sumdtt_fstage(3) = 0
                 fstage(iyearsim, f_stage) = xdate 'flower end
             End If
         ElseIf (f_stage = 4) Then
-            If (sumdtt_fstage(4) > Val(phenology_data.Item("tt_fruit_start"))) Then
+            If (sumdtt_fstage(4) > tt_fruit_start) Then
                 f_stage = 5 : sumdtt_fstage(4) = 0
                 fstage(iyearsim, f_stage) = xdate 'fruit start
             End If
         ElseIf (f_stage = 5) Then
-            If (sumdtt_fstage(5) > Val(phenology_data.Item("tt_fruit_end"))) Then
+            If (sumdtt_fstage(5) > tt_fruit_end) Then
                 f_stage = 6 : sumdtt_fstage(5) = 0
                 fstage(iyearsim, f_stage) = xdate ' when harvesting, it will set 6 to 7 included by the himunit=2
 
@@ -411,11 +411,11 @@ Partial Module Module1
             sumdtt_vstage(v_stage) = sumdtt_vstage(v_stage) + thermal_time_day(t_base)
         End If
         If (v_stage = 0) Then
-            If (sumdtt_vstage(0) > Val(phenology_data.Item("tt_start_leaf"))) Then v_stage = 1 : sumdtt_vstage(0) = 0 : vstage(iyearsim, v_stage) = xdate 'start_leaf (time of leaf growth)
+            If (sumdtt_vstage(0) > tt_start_leaf) Then v_stage = 1 : sumdtt_vstage(0) = 0 : vstage(iyearsim, v_stage) = xdate 'start_leaf (time of leaf growth)
         ElseIf (v_stage = 1) Then
-            If (sumdtt_vstage(1) > Val(phenology_data.Item("tt_end_leaf"))) Then v_stage = 2 : sumdtt_vstage(1) = 0 : vstage(iyearsim, v_stage) = xdate 'end_leaf
+            If (sumdtt_vstage(1) > tt_end_leaf) Then v_stage = 2 : sumdtt_vstage(1) = 0 : vstage(iyearsim, v_stage) = xdate 'end_leaf
         ElseIf (v_stage = 2) Then
-            If (sumdtt_vstage(2) > Val(phenology_data.Item("tt_leaf_aging"))) Then v_stage = 3 : sumdtt_vstage(2) = 0 : vstage(iyearsim, v_stage) = xdate 'end leaf aging
+            If (sumdtt_vstage(2) > tt_leaf_aging) Then v_stage = 3 : sumdtt_vstage(2) = 0 : vstage(iyearsim, v_stage) = xdate 'end leaf aging
         ElseIf (v_stage = 3) Then
             sum_n_hours_below += n_hours_below
             ' Leaf fall happens in v_stage 3 once the hours below t_thresh accumulate past the

@@ -782,7 +782,7 @@ Partial Module Module1
             'winter rest!
             'Dormancy resolved
 
-            If (sumdtt_fstage(1) > Val(phenology_data("tt_budbreak"))) Then
+            If (sumdtt_fstage(1) > tt_budbreak) Then
                 f_stage = 2
                 sumttr = 0.0
                 ' fstage is indexed (simulation year, stage), so it must cover iyearsim and stages
@@ -792,7 +792,7 @@ Partial Module Module1
             End If
 
         ElseIf f_stage = 2 Then
-            If (sumdtt_fstage(2) > Val(phenology_data("tt_flower_start"))) Then
+            If (sumdtt_fstage(2) > tt_flower_start) Then
                 f_stage = 3
                 fstage(iyearsim, f_stage) = xdate
                 bloom_date = xdate
@@ -802,13 +802,13 @@ Partial Module Module1
                 sumdtt_fstage(2) = 0.0
             End If
         ElseIf f_stage = 3 Then
-            If (sumdtt_fstage(3) > Val(phenology_data("tt_flower_end"))) Then
+            If (sumdtt_fstage(3) > tt_flower_end) Then
                 f_stage = 4
                 fstage(iyearsim, f_stage) = xdate
                 sumdtt_fstage(3) = 0.0
             End If
         ElseIf f_stage = 4 Then
-            If (sumdtt_fstage(4) > Val(phenology_data("tt_fruit_start"))) Then
+            If (sumdtt_fstage(4) > tt_fruit_start) Then
                 f_stage = 5
                 fstage(iyearsim, f_stage) = xdate
                 sumdtt_fstage(4) = 0.0
@@ -820,7 +820,7 @@ Partial Module Module1
                 sumdtt_fstage(5) = 0.0
             End If
         ElseIf f_stage >= 6 Then
-            If (f_stage = 7 Or sumdtt_fstage(6) > Val(phenology_data("tt_fruit_end"))) Then
+            If (f_stage = 7 Or sumdtt_fstage(6) > tt_fruit_end) Then
                 ' Stage 6, or 7 after a full harvest, wraps back to 0 and closes the yearly cycle.
                 f_stage = 0
                 fstage(iyearsim, f_stage) = xdate
@@ -898,7 +898,7 @@ Partial Module Module1
         ' Leaf-out heat is summed only while days are lengthening.
         If v_stage = 0 And rate_daylength(latitude_deg, doy) > 0.0 Then
             sumdtt_leaf_out = sumdtt_leaf_out + thermal_time_day(t_base)
-            If (sumdtt_leaf_out > Val(phenology_data("tt_start_leaf"))) Then
+            If (sumdtt_leaf_out > tt_start_leaf) Then
                 v_stage = 1
                 sumdtt_leaf_out = 0.0
                 vstage(iyearsim, v_stage) = xdate
