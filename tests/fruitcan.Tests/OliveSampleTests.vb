@@ -111,8 +111,9 @@ Public Class OliveSampleTests
         dry.Assert_finished_without_NaN("olive", "olive_rainfed")
         wet.Assert_finished_without_NaN("olive", "olive_rainfed")
         Dim hours = Function(run As SampleRun) SampleRun.Column(run.Table("olive", "olive_rainfed", "output_growth_annual_olive_sample"), "n_hours_pollen")
+        Dim hours_dry = hours(dry), hours_wet = hours(wet)
         For y = 0 To 2
-            Assert.InRange(hours(wet)(y) / hours(dry)(y), 0.45, 0.55)
+            Assert.InRange(hours_wet(y) / hours_dry(y), 0.45, 0.55)
         Next
     End Sub
 
@@ -124,8 +125,8 @@ Public Class OliveSampleTests
         Dim total = SampleRun.Column(daily, "wcroots")
         Dim active = SampleRun.Column(daily, "wcroots_active")
         ' Each of the two yearly classes holds half the initial coarse roots; the older one dies back in 2018.
-        Dim start_2018 = daily.FindIndex(Function(r) r(0) = "01/01/2018") - 1
-        Dim dead_2018 = (total.Last() - active.Last()) - (total(start_2018 - 1) - active(start_2018 - 1))
+        Dim end_2017 = daily.FindIndex(Function(r) r(0) = "12/31/2017") - 1
+        Dim dead_2018 = (total.Last() - active.Last()) - (total(end_2017) - active(end_2017))
         Assert.InRange(dead_2018, 0.45 * total(0), 0.55 * total(0))
     End Sub
 
