@@ -6,7 +6,7 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Module analyze_weather
     Public latitude_deg, altitude As Single
     Public PI As Single = 3.1416
-    Public xz(3, 20, 20) As Single, U(100) As Single, zrisk(31, 3) As Single, zdoy(55) As Single
+    Public frost_prob(3, 20, 20) As Single, rain_sorted(100) As Single, zrisk(31, 3) As Single, zdoy(55) As Single
     Public et0_med(52) As Single, sd_et0(52) As Single, date_start, date_end, xdate As Date
     Public pre_week(52, 10) As Single, tem_med(52) As Single, sd_tem(52) As Single
     Public fecha(3, 2, 20) As String
@@ -21,7 +21,7 @@ Module analyze_weather
         Dim meteo(90, 366, 20) As Single, meteo_a(90, 366, 20) As Single
         Dim doy_frost(90) As Single, doy_warm(90) As Single
         Dim avg_first, avg_last, var_first, var_last, sd_first As Single
-        Dim temp(90, 52) As Single, tempav(52) As Single, tempavp(52) As Single
+        Dim et0_week(90, 52) As Single, et0_sum(52) As Single, et0_sum2(52) As Single
         Dim sd_last, n_first, n_last As Single
         Dim prob_class(2, 10) As Single, doy_class(2, 10) As Single
         Dim xmed, xsd, doy_med_first, doy_med_last As Single
@@ -31,15 +31,15 @@ Module analyze_weather
         Dim alfa_g, u_g As Single
         Dim day_class(2, 10) As Single
         Dim mes_first, mes_last As Single
-        Dim lati_estaciones(3) As Single, altitude_estaciones(3) As Single
+        Dim tmin_band_low(3) As Single, tmin_band_high(3) As Single
         Dim sum_first, sum_last, sum2_first, sum2_last, xlow, xhigh, xstep, xstd, fdd, prob, sum_min, sum2_min As Single
         Dim minima(100) As Single
         Dim sumatot As Single
         Dim currentFolder, input_file, fecha_dat As String
-        Dim file_meteor, all_file_str, station As String
-        Dim int_end, int_ini, jdoy, nlin, doy_ini, maxa, idx, jdoy0, doy_fin, iz, yr, n_years As Integer
+        Dim file_workbook, all_file_str, station As String
+        Dim int_end, int_ini, i_year, nlin, doy_ini, maxa, idx, jdoy0, doy_fin, iz, yr, n_years As Integer
         Dim it, nclass, doy_c, mes, dia_first, dia_last, ic, ndaypre_d As Integer
-        Dim ntemp(52) As Integer
+        Dim n_et0(52) As Integer
         Dim irow, im As Integer
         Dim ntemp_a(52) As Integer
         Dim tx, tn, delta_v_p, SD_M, ws, res, presum As Single
@@ -50,13 +50,13 @@ Module analyze_weather
 
         currentFolder = CurDir()
         input_file = currentFolder & "\weather\" & Form1.ListBox7.SelectedItem
-        file_meteor = currentFolder & "\other_files\graphs_climate.xlsx"
-        lati_estaciones(1) = -90
-        altitude_estaciones(1) = 0
-        lati_estaciones(2) = -90
-        altitude_estaciones(2) = -2
-        lati_estaciones(3) = -90
-        altitude_estaciones(3) = -4
+        file_workbook = currentFolder & "\other_files\graphs_climate.xlsx"
+        tmin_band_low(1) = -90
+        tmin_band_high(1) = 0
+        tmin_band_low(2) = -90
+        tmin_band_high(2) = -2
+        tmin_band_low(3) = -90
+        tmin_band_high(3) = -4
         all_file_str = File.ReadAllText(input_file)
         Dim tmax_l, tmin_l, solar_rad, precv_atm, vel_viento, eh As Single
         Dim lines() As String = all_file_str.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
@@ -79,7 +79,7 @@ Module analyze_weather
         xdate = date_start
         Do Until xdate > date_end
             nlin = nlin + 1
-            jdoy = xdate.Year
+            i_year = xdate.Year
             jdoy1 = xdate.DayOfYear
             ' Every date from date_start to date_end must be a key in meteo_dict or the lookup
             ' throws. Values are stored as numbers read with Val.
@@ -89,27 +89,28 @@ Module analyze_weather
             eh = meteo_dict(xdate)("vp")
             vel_viento = meteo_dict(xdate)("wind")
             precv_atm = meteo_dict(xdate)("rain")
-            ' Year offset 1..n_years. meteo holds at most 90 years, and U and minima at most 100.
-            jdoy = jdoy - date_start.Year + 1
-            meteo(jdoy, jdoy1, 1) = vel_viento
-            ws = meteo(jdoy, jdoy1, 1)
-            meteo(jdoy, jdoy1, 4) = solar_rad
-            SD_M = meteo(jdoy, jdoy1, 4)
-            meteo(jdoy, jdoy1, 5) = precv_atm
-            meteo(jdoy, jdoy1, 6) = eh
+            ' Year offset 1..n_years. meteo holds at most 90 years, and rain_sorted and minima at
+            ' most 100.
+            i_year = i_year - date_start.Year + 1
+            meteo(i_year, jdoy1, 1) = vel_viento
+            ws = meteo(i_year, jdoy1, 1)
+            meteo(i_year, jdoy1, 4) = solar_rad
+            SD_M = meteo(i_year, jdoy1, 4)
+            meteo(i_year, jdoy1, 5) = precv_atm
+            meteo(i_year, jdoy1, 6) = eh
             delta_v_p = eh
-            meteo(jdoy, jdoy1, 7) = tmax_l
-            tx = meteo(jdoy, jdoy1, 7)
-            meteo(jdoy, jdoy1, 8) = tmin_l
-            tn = meteo(jdoy, jdoy1, 8)
+            meteo(i_year, jdoy1, 7) = tmax_l
+            tx = meteo(i_year, jdoy1, 7)
+            meteo(i_year, jdoy1, 8) = tmin_l
+            tn = meteo(i_year, jdoy1, 8)
             Call ET0_PM_FAO(jdoy1, tx, tn, SD_M, ws, delta_v_p, res)
-            meteo(jdoy, jdoy1, 10) = res
-            meteo(jdoy, jdoy1, 11) = 0.5 * (tx + tn)
+            meteo(i_year, jdoy1, 10) = res
+            meteo(i_year, jdoy1, 11) = 0.5 * (tx + tn)
             xdate = xdate.AddDays(1)
         Loop
 
         For yr = int_ini To int_end
-            jdoy = yr - int_ini + 1
+            i_year = yr - int_ini + 1
             jdoy1 = 0
             For ib As Integer = 1 To 52
                 sumatot = 0
@@ -119,101 +120,102 @@ Module analyze_weather
                 ' 52 weeks of 7 days cover days 1 to 364; days 365 and 366 fall in no week.
                 For ic = 1 To 7
                     jdoy1 = jdoy1 + 1
-                    presum = presum + meteo(jdoy, jdoy1, 5)
+                    presum = presum + meteo(i_year, jdoy1, 5)
                     ' Only days with positive ET0 enter the weekly ET0 and temperature means, so
                     ' zero-filled days drop out. A week with none leaves both values at 0.
-                    If meteo(jdoy, jdoy1, 10) > 0 Then
-                        sumatot = sumatot + meteo(jdoy, jdoy1, 10)
-                        tsum = tsum + meteo(jdoy, jdoy1, 11)
+                    If meteo(i_year, jdoy1, 10) > 0 Then
+                        sumatot = sumatot + meteo(i_year, jdoy1, 10)
+                        tsum = tsum + meteo(i_year, jdoy1, 11)
                         ndaypre_d = ndaypre_d + 1
                     End If
                 Next
                 If ndaypre_d > 0 Then
-                    temp(jdoy, ib) = sumatot / ndaypre_d
-                    temp_a(jdoy, ib) = tsum / ndaypre_d
+                    et0_week(i_year, ib) = sumatot / ndaypre_d
+                    temp_a(i_year, ib) = tsum / ndaypre_d
                 End If
-                sumup_w(jdoy, ib) = presum
+                sumup_w(i_year, ib) = presum
                 ' These accumulators must be zero before the multi-year sums below.
-                ntemp(ib) = 0
+                n_et0(ib) = 0
                 ntemp_a(ib) = 0
-                tempav(ib) = 0
-                tempavp(ib) = 0
+                et0_sum(ib) = 0
+                et0_sum2(ib) = 0
                 tavav(ib) = 0
                 tavavp(ib) = 0
             Next
         Next
 
         For yr = int_ini To int_end
-            jdoy = yr - int_ini + 1
+            i_year = yr - int_ini + 1
             jdoy1 = 0
             For im = 1 To 12
                 presum = 0
                 For ic = 1 To ndm(im)
                     jdoy1 = jdoy1 + 1
-                    presum = presum + meteo(jdoy, jdoy1, 5)
+                    presum = presum + meteo(i_year, jdoy1, 5)
                 Next
-                sumup_m(jdoy, im) = presum / ndm(im)
+                sumup_m(i_year, im) = presum / ndm(im)
             Next
         Next
 
         For yr = int_ini To int_end
-            jdoy = yr - int_ini + 1
+            i_year = yr - int_ini + 1
             For ib As Integer = 1 To 52
                 ' Weeks with no data keep a mean of exactly zero and are left out.
-                If temp_a(jdoy, ib) <> 0 Then
+                If temp_a(i_year, ib) <> 0 Then
                     ntemp_a(ib) = ntemp_a(ib) + 1
-                    tavav(ib) = tavav(ib) + temp_a(jdoy, ib)
-                    tavavp(ib) = tavavp(ib) + temp_a(jdoy, ib) ^ 2
+                    tavav(ib) = tavav(ib) + temp_a(i_year, ib)
+                    tavavp(ib) = tavavp(ib) + temp_a(i_year, ib) ^ 2
                 End If
             Next
         Next
 
         For yr = int_ini To int_end
-            jdoy = yr - int_ini + 1
+            i_year = yr - int_ini + 1
             For ib As Integer = 1 To 52
-                If temp(jdoy, ib) > 0 Then
-                    ntemp(ib) = ntemp(ib) + 1
-                    tempav(ib) = tempav(ib) + temp(jdoy, ib)
-                    tempavp(ib) = tempavp(ib) + temp(jdoy, ib) ^ 2
+                If et0_week(i_year, ib) > 0 Then
+                    n_et0(ib) = n_et0(ib) + 1
+                    et0_sum(ib) = et0_sum(ib) + et0_week(i_year, ib)
+                    et0_sum2(ib) = et0_sum2(ib) + et0_week(i_year, ib) ^ 2
                 End If
             Next
         Next
 
         For ib As Integer = 1 To 52
-            et0_med(ib) = tempav(ib) / ntemp(ib)
+            et0_med(ib) = et0_sum(ib) / n_et0(ib)
             ' Population variance times n/(n-1) gives the sample standard deviation. Example:
             ' values 2 and 4 give mean 3, mean square 10, variance 1, result 1.414. At least two
             ' years with a positive value in that week are needed.
-            sd_et0(ib) = Math.Sqrt(tempavp(ib) / ntemp(ib) - et0_med(ib) ^ 2) * Math.Sqrt(ntemp(ib) / (ntemp(ib) - 1))
-            tempav(ib) = 0
-            tempavp(ib) = 0
+            sd_et0(ib) = Math.Sqrt(et0_sum2(ib) / n_et0(ib) - et0_med(ib) ^ 2) * Math.Sqrt(n_et0(ib) / (n_et0(ib) - 1))
+            et0_sum(ib) = 0
+            et0_sum2(ib) = 0
             tem_med(ib) = tavav(ib) / ntemp_a(ib)
             sd_tem(ib) = Math.Sqrt(tavavp(ib) / ntemp_a(ib) - tem_med(ib) ^ 2) * Math.Sqrt(ntemp_a(ib) / (ntemp_a(ib) - 1))
-            tempav(ib) = 0
-            tempavp(ib) = 0
+            et0_sum(ib) = 0
+            et0_sum2(ib) = 0
         Next
         '
         '--calculo de lluvia caida en las 52 semanas ----
         '
         n_years = int_end - int_ini + 1
         For ib As Integer = 1 To 52
-            For jdoy = 1 To n_years
-                U(jdoy) = sumup_w(jdoy, ib)
+            For i_year = 1 To n_years
+                rain_sorted(i_year) = sumup_w(i_year, ib)
             Next
-            ' Sorts U ascending in place between 1 and n_years. The array reference is shared, so
-            ' the caller sees the new order.
-            Selectionsort(U, 1, n_years)
+            ' Sorts rain_sorted ascending in place between 1 and n_years. The array reference is
+            ' shared, so the caller sees the new order.
+            Selectionsort(rain_sorted, 1, n_years)
             For ic = 1 To 9
-                ' Decile positions in the sorted rain totals. With 20 years, ic = 1..9 reads U(2),
-                ' U(4) ... U(18). With fewer than ten years the lowest deciles read U(1).
+                ' Decile positions in the sorted rain totals. With 20 years, ic = 1..9 reads
+                ' rain_sorted(2), rain_sorted(4) ... rain_sorted(18). With fewer than ten years the
+                ' lowest deciles read rain_sorted(1).
                 idx = Max(Int(ic / 10 * n_years), 1)
-                pre_week(ib, ic) = U(idx)
+                pre_week(ib, ic) = rain_sorted(idx)
             Next
         Next
 
         ' The final year has no following year, so it starts no season.
         For yr = int_ini To int_end - 1
-            jdoy = yr - int_ini + 1
+            i_year = yr - int_ini + 1
             doy_ini = 235
             doy_fin = 234
             ' Every year divisible by 4 is taken as a leap year, here and in the band loop.
@@ -232,13 +234,13 @@ Module analyze_weather
             For jdoy0 = doy_ini To maxa
                 idx = idx + 1
                 For im = 1 To 10
-                    meteo_a(jdoy, idx, im) = meteo(jdoy, jdoy0, im)
+                    meteo_a(i_year, idx, im) = meteo(i_year, jdoy0, im)
                 Next
             Next
             For jdoy0 = 1 To doy_fin
                 idx = idx + 1
                 For im = 1 To 10
-                    meteo_a(jdoy, idx, im) = meteo(jdoy + 1, jdoy0, im)
+                    meteo_a(i_year, idx, im) = meteo(i_year + 1, jdoy0, im)
                 Next
             Next
         Next
@@ -247,33 +249,33 @@ Module analyze_weather
         ' From here n_years counts the seasons, one fewer than the years.
         n_years = n_years - 1
         For iz = 1 To 3
-            For jdoy = 1 To n_years
-                yr = jdoy + int_ini - 1
-                doy_frost(jdoy) = 0
-                doy_warm(jdoy) = 0
+            For i_year = 1 To n_years
+                yr = i_year + int_ini - 1
+                doy_frost(i_year) = 0
+                doy_warm(i_year) = 0
                 If Int(yr / 4) = yr / 4 Then
                     maxa = 366
                 Else : maxa = 365
                 End If
                 For idx = 1 To maxa
-                    tn = meteo_a(jdoy, idx, 8)
-                    If tn >= lati_estaciones(iz) And tn <= altitude_estaciones(iz) Then
-                        doy_frost(jdoy) = idx
+                    tn = meteo_a(i_year, idx, 8)
+                    If tn >= tmin_band_low(iz) And tn <= tmin_band_high(iz) Then
+                        doy_frost(i_year) = idx
                         Exit For
                     End If
                 Next
                 For idx = maxa To 1 Step -1
-                    tn = meteo_a(jdoy, idx, 8)
-                    If tn > lati_estaciones(iz) And tn <= altitude_estaciones(iz) Then
-                        doy_warm(jdoy) = idx
+                    tn = meteo_a(i_year, idx, 8)
+                    If tn > tmin_band_low(iz) And tn <= tmin_band_high(iz) Then
+                        doy_warm(i_year) = idx
                         Exit For
                     End If
                 Next
                 For idx = 1 To maxa
-                    tn = meteo_a(jdoy, idx, 8)
+                    tn = meteo_a(i_year, idx, 8)
                     ' minima starts at zero and is never reset, so a season whose lowest tmin
                     ' stays above zero records 0.
-                    If tn < minima(jdoy) Then minima(jdoy) = tn
+                    If tn < minima(i_year) Then minima(i_year) = tn
                 Next
             Next
             n_first = 0
@@ -284,19 +286,19 @@ Module analyze_weather
             sum2_last = 0
             sum_min = 0
             sum2_min = 0
-            For jdoy = 1 To n_years
+            For i_year = 1 To n_years
                 ' Seasons with no day in the band keep doy_frost at 0. They drop out of both onset
                 ' and end statistics but still count in n_years.
-                If doy_frost(jdoy) <> 0 Then
+                If doy_frost(i_year) <> 0 Then
                     n_first = n_first + 1
-                    sum_first = sum_first + doy_frost(jdoy)
-                    sum2_first = sum2_first + doy_frost(jdoy) ^ 2
+                    sum_first = sum_first + doy_frost(i_year)
+                    sum2_first = sum2_first + doy_frost(i_year) ^ 2
                     n_last = n_last + 1
-                    sum_last = sum_last + doy_warm(jdoy)
-                    sum2_last = sum2_last + doy_warm(jdoy) ^ 2
+                    sum_last = sum_last + doy_warm(i_year)
+                    sum2_last = sum2_last + doy_warm(i_year) ^ 2
                 End If
-                sum_min = sum_min + minima(jdoy)
-                sum2_min = sum2_min + minima(jdoy) ^ 2
+                sum_min = sum_min + minima(i_year)
+                sum2_min = sum2_min + minima(i_year) ^ 2
             Next
             min_med = sum_min / n_years
             min_sd = Math.Sqrt(sum2_min / n_years - min_med ^ 2) * Math.Sqrt(n_years / (n_years - 1))
@@ -378,10 +380,10 @@ Module analyze_weather
                 Next
             End If
             For idx = 1 To 10
-                ' xz(iz, 1, ·) holds onset and xz(iz, 2, ·) end probabilities. Str writes the dates
-                ' with a leading space for non-negative numbers.
-                xz(iz, 1, idx) = prob_class(1, idx)
-                xz(iz, 2, idx) = prob_class(2, idx)
+                ' frost_prob(iz, 1, ·) holds onset and frost_prob(iz, 2, ·) end probabilities. Str
+                ' writes the dates with a leading space for non-negative numbers.
+                frost_prob(iz, 1, idx) = prob_class(1, idx)
+                frost_prob(iz, 2, idx) = prob_class(2, idx)
                 fecha(iz, 1, idx) = Str(day_class(1, idx)) & "/" & Str(month_class(1, idx))
                 fecha(iz, 2, idx) = Str(day_class(2, idx)) & "/" & Str(month_class(2, idx))
             Next
@@ -415,11 +417,11 @@ Module analyze_weather
         station = Form1.ListBox7.SelectedItem
         ' Drops the last four characters, taken as a dot and a three-letter extension.
         station = station.Substring(0, Len(station) - 4)
-        file_meteor = CurDir() & "\weather_analysis\" & station & "_out.xlsx"
+        file_workbook = CurDir() & "\weather_analysis\" & station & "_out.xlsx"
         ' If the target exists, Windows asks the user. On cancel nothing is copied and no
         ' exception is raised, so the workbook opened next is the existing file.
-        My.Computer.FileSystem.CopyFile(CurDir() & "\other_files\graphs_climate.xlsx", file_meteor, FileIO.UIOption.AllDialogs, FileIO.UICancelOption.DoNothing)
-        copy_excel(file_meteor)
+        My.Computer.FileSystem.CopyFile(CurDir() & "\other_files\graphs_climate.xlsx", file_workbook, FileIO.UIOption.AllDialogs, FileIO.UICancelOption.DoNothing)
+        copy_excel(file_workbook)
     End Sub
 
     Sub read_weather_dt(ByRef input_file As String)
@@ -431,7 +433,6 @@ Module analyze_weather
         ' Indices run 1..90000, which caps the file at 90000 data rows.
         read_list = New System.Collections.Hashtable(90000) {}
 
-        Dim dataTable As System.Data.DataTable = New System.Data.DataTable()
         Dim meteoDict As Dictionary(Of DateTime, System.Collections.Hashtable) = New Dictionary(Of DateTime, System.Collections.Hashtable)
         Dim t_cont As Integer
         Dim readData As StreamReader = New StreamReader(input_file)
@@ -467,7 +468,7 @@ Module analyze_weather
         Dim newbook As Excel.Workbook
         Dim Hoja1, Hoja2, Hoja3, Hoja4, Hoja5 As Excel.Worksheet
         Dim app_excel As Excel.Application = New Excel.Application
-        Dim ii, ia, lgk As Integer
+        Dim ii, ia, doy_mid_week As Integer
 
         newbook = app_excel.Workbooks.Open(name_excel)
         Hoja1 = newbook.Sheets("frostout")
@@ -480,17 +481,17 @@ Module analyze_weather
         For ia = 1 To 10
             ii = ii + 1
             Hoja1.Cells(ii, 1) = fecha(1, 1, ia)
-            Hoja1.Cells(ii, 2) = xz(1, 1, ia)
+            Hoja1.Cells(ii, 2) = frost_prob(1, 1, ia)
             Hoja1.Cells(ii, 3) = fecha(1, 2, ia)
-            Hoja1.Cells(ii, 4) = xz(1, 2, ia)
+            Hoja1.Cells(ii, 4) = frost_prob(1, 2, ia)
             Hoja1.Cells(ii, 5) = fecha(2, 1, ia)
-            Hoja1.Cells(ii, 6) = xz(2, 1, ia)
+            Hoja1.Cells(ii, 6) = frost_prob(2, 1, ia)
             Hoja1.Cells(ii, 7) = fecha(2, 2, ia)
-            Hoja1.Cells(ii, 8) = xz(2, 2, ia)
+            Hoja1.Cells(ii, 8) = frost_prob(2, 2, ia)
             Hoja1.Cells(ii, 9) = fecha(3, 1, ia)
-            Hoja1.Cells(ii, 10) = xz(3, 1, ia)
+            Hoja1.Cells(ii, 10) = frost_prob(3, 1, ia)
             Hoja1.Cells(ii, 11) = fecha(3, 2, ia)
-            Hoja1.Cells(ii, 12) = xz(3, 2, ia)
+            Hoja1.Cells(ii, 12) = frost_prob(3, 2, ia)
         Next
         ii = 5
         For ia = 1 To 31
@@ -504,8 +505,8 @@ Module analyze_weather
         ii = 5
         For ia = 1 To 52
             ii = ii + 1
-            lgk = 4 + (ia - 1) * 7
-            Hoja3.Cells(ii, 1) = lgk
+            doy_mid_week = 4 + (ia - 1) * 7
+            Hoja3.Cells(ii, 1) = doy_mid_week
             Hoja3.Cells(ii, 2) = et0_med(ia)
             Hoja3.Cells(ii, 3) = sd_et0(ia)
         Next
@@ -513,8 +514,8 @@ Module analyze_weather
         ii = 5
         For ia = 1 To 52
             ii = ii + 1
-            lgk = 4 + (ia - 1) * 7
-            Hoja4.Cells(ii, 1) = lgk
+            doy_mid_week = 4 + (ia - 1) * 7
+            Hoja4.Cells(ii, 1) = doy_mid_week
             Hoja4.Cells(ii, 2) = pre_week(ia, 1)
             Hoja4.Cells(ii, 3) = pre_week(ia, 2)
             Hoja4.Cells(ii, 4) = pre_week(ia, 3)
@@ -529,8 +530,8 @@ Module analyze_weather
         ii = 5
         For ia = 1 To 52
             ii = ii + 1
-            lgk = 4 + (ia - 1) * 7
-            Hoja5.Cells(ii, 1) = lgk
+            doy_mid_week = 4 + (ia - 1) * 7
+            Hoja5.Cells(ii, 1) = doy_mid_week
             Hoja5.Cells(ii, 2) = tem_med(ia)
             Hoja5.Cells(ii, 3) = sd_tem(ia)
         Next
@@ -626,7 +627,7 @@ Module analyze_weather
     End Sub
 
     Function RS_EXTRA(ByVal latitude_deg As Single, ByVal day As Integer) As Single
-        Dim ta0, sigma, phi0, j, aw0, solar_h, sol_c, anguloc, truncated_j, Rs_ex0 As Single
+        Dim ta0, sigma, phi0, j, aw0, solar_h, sol_c, anguloc, irradiance, Rs_ex0 As Single
         Dim ang_pd0 As Single = 0.5
         sigma = declination(latitude_deg, day)
         phi0 = latitude_deg * PI / 180
@@ -641,8 +642,8 @@ Module analyze_weather
             ta0 = Math.Sqrt(1 - aw0 ^ 2)
             anguloc = Math.Atan(ta0 / aw0)
             If Not (anguloc <= 0) Then
-                truncated_j = 1370 * (1 + 0.033 * Math.Cos(sol_c)) * Math.Cos(anguloc)
-                Rs_ex0 = Rs_ex0 + truncated_j * 3600 * ang_pd0
+                irradiance = 1370 * (1 + 0.033 * Math.Cos(sol_c)) * Math.Cos(anguloc)
+                Rs_ex0 = Rs_ex0 + irradiance * 3600 * ang_pd0
             End If
         Next
         RS_EXTRA = Rs_ex0 / 1000000
