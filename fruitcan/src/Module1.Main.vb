@@ -7,8 +7,7 @@ Imports Microsoft.VisualBasic.FileIO.FileSystem
 Partial Module Module1
     Sub Main()
 
-        Dim pelu As Single
-        Dim an As Integer
+        Dim pruning_percent As Single
 
         patm = 103
         pi = 3.14159265358979
@@ -98,15 +97,13 @@ Partial Module Module1
 
         xdate = date_start
         xdatem1 = date_start.AddDays(-1)
-        prueba = date_start.Day
+        start_day_of_month = date_start.Day
         iyearsim = 1
         Do Until xdate > date_end
 
-            an = iyearsim
-
             ' With i_option_co2 1, ca keeps the value it already has.
             If i_option_co2 <> 1 Then ca = co2_year(xdate.Year)
-            nnnnyear = xdate.Year
+            calendar_year = xdate.Year
             i_year = iyearsim + n_year_1 - n_year_init - 1
 
             doy = xdate.DayOfYear
@@ -214,13 +211,13 @@ Partial Module Module1
             End If
 
 
-            ' an is the simulation year, so the stage-5 day of year is looked up for the current
-            ' year.
-            If doy = i_date_jstage(an, 5) Then
+            ' iyearsim is the simulation year, so the stage-5 day of year is looked up for the
+            ' current year.
+            If doy = i_date_jstage(iyearsim, 5) Then
                 n_fruit = n_fruit * t_factor_nfruit
             End If
 
-            ' 5.5. Assimilate partition
+            ' Assimilate partition
             If name_species = "olive" Then
                 Call allocation_olive()
             Else
@@ -271,8 +268,8 @@ Partial Module Module1
             End If
 
             If pruning_dict.ContainsKey(xdate) Then
-                pelu = Val(pruning_dict.Item(xdate))
-                Call pruning(pelu)
+                pruning_percent = Val(pruning_dict.Item(xdate))
+                Call pruning(pruning_percent)
             End If
 
             If tillage_dict.ContainsKey(xdate) Then
@@ -601,7 +598,6 @@ Partial Module Module1
     Sub frost_leaf()
 
         Dim factor_daily_frost_leaf As Single, foliage_loss As Single
-        Dim factor_daily_frost_leaf2 As Single
 
         If tmin < tx_frost_leaf Then
             ' Damage rises linearly from 0 at tx_frost_leaf to 1 at t0_frost_leaf, so tx must be
@@ -619,8 +615,6 @@ Partial Module Module1
         If factor_daily_frost_leaf > 0 Then
             foliage_loss = lai * factor_daily_frost_leaf
             leaf_fall_frost = wleaf * factor_daily_frost_leaf
-
-            factor_daily_frost_leaf2 = factor_daily_frost_leaf
 
             lai = lai - foliage_loss
             wleaf = wleaf - leaf_fall_frost
@@ -822,7 +816,7 @@ Partial Module Module1
     End Sub
     Sub input_grass_dates()
         'day mow in dates format
-        Dim dummy1 As String, dummy2 As String
+        Dim grass_date As String, grass_event As String
 
 
         Dim allLines() As String = IO.File.ReadAllLines(work_dir_complete & "\input_grass_dates.txt")
@@ -831,9 +825,9 @@ Partial Module Module1
         For i_row = 0 To allLines.Length - 1
 
             Dim file_content() = allLines(i_row).Split(",")
-            dummy1 = Trim(file_content(0))
-            dummy2 = Trim(file_content(1))
-            grass_dates_dict.Add(CDate(dummy1), dummy2)
+            grass_date = Trim(file_content(0))
+            grass_event = Trim(file_content(1))
+            grass_dates_dict.Add(CDate(grass_date), grass_event)
 
         Next
 

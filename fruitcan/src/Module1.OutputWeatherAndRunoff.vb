@@ -96,16 +96,13 @@ Partial Module Module1
 
     Public Sub read_weather_dt()
 
-        Dim nvars As Integer = 6
-        Dim v(nvars) As Single
-        Dim n, j, daysim, dpd As Integer
+        Dim n, daysim, dpd As Integer
         Dim d1 As Date
         ' More than 90000 data rows overflow adate and hashReader.
         Dim adate(90000) As DateTime
         Dim linea As String
         Dim dailyWeather As Dictionary(Of DateTime, Hashtable)
         Dim hashReader() As Hashtable
-        Dim dataTable As New DataTable()
 
         dailyWeather = New Dictionary(Of DateTime, Hashtable)
         ReDim hashReader(90000)
@@ -121,9 +118,6 @@ Partial Module Module1
                 n = n + 1
                 d1 = CDate(values(0))
                 adate(n) = d1
-                For j = 1 To nvars
-                    v(j) = Val(values(j))
-                Next j
                 ' The hashtables store the fields as the numbers Val reads, whatever the culture.
                 hashReader(n) = New Hashtable()
                 hashReader(n).Add("solrad", Val(values(1)))

@@ -12,7 +12,7 @@ Partial Module Module1
     ''' Integer and Single fields start at 0, and Boolean fields at False. A value read before its
     ''' parameter table is loaded is therefore zero or False rather than an error.
     ''' </summary>
-    Public doy, nnnnyear, i_year, i_date_thinning As Integer
+    Public doy, calendar_year, i_year, i_date_thinning As Integer
     Public n_year_init, iyearsim, n_days_year As Integer
     Public data_per_day As Integer, delt As Single, wstem_dead As Single, tcan As Single, biomass_grass As Single
     Public biomass_grass_dead, root_grass_dead As Single
@@ -112,7 +112,7 @@ Partial Module Module1
     Public rm_leaf, rm_shoot, rm_branch, rm_croot, rm_froot, rm_fruit, sumttr, ttr, psi_leaf_sun_min As Single
     Public total_root_length, rd As Single
     Public n_flowers_max As Integer, n_flowers As Integer
-    Public n_fruit_after_thinning As Integer, doy_thinning As Integer, code_post As Integer, prueba As Integer
+    Public n_fruit_after_thinning As Integer, doy_thinning As Integer, code_post As Integer, start_day_of_month As Integer
     Public start_fall_day, start_spring_day As Integer, rue_glucose_max, t01, t02, ratio_flowers_lai As Single, pollen_fraction As Single
     Public ep_far, zinterep, zxip As Single, ystage As Single, factor_aging, tree_vol_ap As Single, lad_ap As Single, alfa_l As Single, beta_l, bp_l As Single, h_plants As Single
     Public ratio_rzrx As Single, lad As Single, cp_season As Single, sumdttf, sumdttfa, sumdttfs As Single, dttf As Single, row_orien As Single
