@@ -475,7 +475,7 @@ Partial Module Module1
         End If
         chilling_factor_fruit = 1
         ' CInt rounds to nearest, with halves going to even.
-        n_flowers = CInt(chilling_factor_fruit * max(n_flowers_max, 0))
+        n_flowers = chilling_factor_fruit * max(n_flowers_max, 0)
         n_fruit_max = n_flowers * pollen_fraction * percent_pollination_level / 100
         ' lai_max_prev 2, ratio_flowers_lai 1000, pollen_fraction 0.5, pollination level 80 and
         ' fraction_drop 0.25 give 2000 flowers, 800 set and 600 fruits.

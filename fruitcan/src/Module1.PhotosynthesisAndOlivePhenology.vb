@@ -387,8 +387,8 @@ Partial Module Module1
         Dim INDIKA As Int32
 
         AA = A2 - (a1 ^ 2.0) / 3.0
-        BB = CSng(A3 + (2.0 * a1 ^ 3.0) / 27.0 - (a1 * A2) / 3.0)
-        DISCRE = CSng(BB ^ 2 / 4.0 + AA ^ 3 / 27.0)
+        BB = A3 + (2.0 * a1 ^ 3.0) / 27.0 - (a1 * A2) / 3.0
+        DISCRE = BB ^ 2 / 4.0 + AA ^ 3 / 27.0
 
 
         XR1 = 0.0 : XR2 = 0.0 : XR3 = 0.0 : INDIKA = 0
@@ -398,7 +398,7 @@ Partial Module Module1
                 S11 = Math.Sqrt(DISCRE)
                 S12 = -BB / 2.0 + S11
                 If S12 > 0.0 Then
-                    S9 = CSng(S12 ^ (1.0 / 3.0))
+                    S9 = S12 ^ (1.0 / 3.0)
                 Else
                     S9 = -((-S12) ^ (1.0 / 3.0))
                 End If
@@ -413,7 +413,7 @@ Partial Module Module1
                 S7 = -BB / 2.0 + S6
                 S8 = -BB / 2.0 - S6
                 If S7 > 0.0 Then
-                    S9 = CSng(S7 ^ (1.0 / 3.0))
+                    S9 = S7 ^ (1.0 / 3.0)
                 Else
                     ' Raising a negative Single to 1/3 gives NaN, so the cube root of a negative
                     ' value is taken on its magnitude and the sign is restored.
@@ -421,7 +421,7 @@ Partial Module Module1
                 End If
 
                 If S8 > 0.0 Then
-                    S10 = CSng(S8 ^ (1.0 / 3.0))
+                    S10 = S8 ^ (1.0 / 3.0)
                 Else
                     S10 = -((-S8) ^ (1.0 / 3.0))
                 End If
@@ -431,25 +431,25 @@ Partial Module Module1
             End If
         Else
 
-            S1 = CSng(-(AA ^ 3) / 27.0)
-            S2 = CSng(-BB / 2.0 / Math.Sqrt(S1))
-            S4 = CSng(Math.Sqrt(1.0 - S2 ^ 2))
+            S1 = -(AA ^ 3) / 27.0
+            S2 = -BB / 2.0 / Math.Sqrt(S1)
+            S4 = Math.Sqrt(1.0 - S2 ^ 2)
             S3 = S4 / S2
-            S5 = CSng(Math.Atan(S3))
+            S5 = Math.Atan(S3)
             If S5 < 0.0 Then
                 factor = -1.0
             Else
                 factor = 1.0
             End If
-            XR1 = CSng(factor * 2.0 * Math.Sqrt(-AA / 3.0) * Math.Cos(S5 / 3.0))
-            XR2 = CSng(factor * 2.0 * Math.Sqrt(-AA / 3.0) * Math.Cos(S5 / 3.0 + (2.0 * pi) / 3.0))
-            XR3 = CSng(factor * 2.0 * Math.Sqrt(-AA / 3.0) * Math.Cos(S5 / 3.0 + (4.0 * pi) / 3.0))
+            XR1 = factor * 2.0 * Math.Sqrt(-AA / 3.0) * Math.Cos(S5 / 3.0)
+            XR2 = factor * 2.0 * Math.Sqrt(-AA / 3.0) * Math.Cos(S5 / 3.0 + (2.0 * pi) / 3.0)
+            XR3 = factor * 2.0 * Math.Sqrt(-AA / 3.0) * Math.Cos(S5 / 3.0 + (4.0 * pi) / 3.0)
             INDIKA = 1
         End If
 
-        XI1 = CSng(XR1 - a1 / 3.0)
-        XI2 = CSng(XR2 - a1 / 3.0)
-        XI3 = CSng(XR3 - a1 / 3.0)
+        XI1 = XR1 - a1 / 3.0
+        XI2 = XR2 - a1 / 3.0
+        XI3 = XR3 - a1 / 3.0
 
         If INDIKA = 1 Then
             S13 = XI3
@@ -735,8 +735,8 @@ Partial Module Module1
 
         ' The results also go out through the module fields zinterep and zxip, not only through
         ' cp_inc.
-        zinterep = CSng(fr1)
-        zxip = CSng(fr)
+        zinterep = fr1
+        zxip = fr
 
     End Sub
 

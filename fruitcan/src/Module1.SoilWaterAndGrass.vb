@@ -23,14 +23,14 @@ Partial Module Module1
             orchard_data.Add(str1, str2)
         Next i
 
-        latitude_deg = CSng(Val(orchard_data("latitude_deg")))
-        altitude = CSng(Val(orchard_data("altitude")))
-        ddx = CSng(Val(orchard_data("ddx")))
-        ddy = CSng(Val(orchard_data("ddy")))
-        Ca = CSng(Val(orchard_data("ca")))
-        I_soilh = CInt(orchard_data("i_soilh"))
-        frac_area_wet_root_max = CSng(Val(orchard_data("frac_area_wet_root_max")))
-        row_orien = CSng(Val(orchard_data("row_orien")))
+        latitude_deg = Val(orchard_data("latitude_deg"))
+        altitude = Val(orchard_data("altitude"))
+        ddx = Val(orchard_data("ddx"))
+        ddy = Val(orchard_data("ddy"))
+        Ca = Val(orchard_data("ca"))
+        I_soilh = orchard_data("i_soilh")
+        frac_area_wet_root_max = Val(orchard_data("frac_area_wet_root_max"))
+        row_orien = Val(orchard_data("row_orien"))
         orchard_type = orchard_data("orchard_type")
 
         'read simulation data
@@ -45,18 +45,18 @@ Partial Module Module1
         date_start = CDate(simulation_data("date_start"))
         date_end = CDate(simulation_data("date_end"))
         ' Val returns 0 for text that does not start with a number.
-        n_period_day = CInt(Val(simulation_data("n_period_day")))
-        i_option_phenol = CInt(Val(simulation_data("i_option_phenol")))
-        i_option_dynamic = CInt(Val(simulation_data("i_option_dynamic")))
-        i_option_drainage = CInt(Val(simulation_data("i_option_drainage")))
-        i_option_rlv = CInt(Val(simulation_data("i_option_rlv")))
-        i_option_carbon = CInt(Val(simulation_data("i_option_carbon")))
-        i_option_co2 = CInt(Val(simulation_data("i_option_co2")))
+        n_period_day = Val(simulation_data("n_period_day"))
+        i_option_phenol = Val(simulation_data("i_option_phenol"))
+        i_option_dynamic = Val(simulation_data("i_option_dynamic"))
+        i_option_drainage = Val(simulation_data("i_option_drainage"))
+        i_option_rlv = Val(simulation_data("i_option_rlv"))
+        i_option_carbon = Val(simulation_data("i_option_carbon"))
+        i_option_co2 = Val(simulation_data("i_option_co2"))
         code_output = simulation_data("code_output")
         ' code_output needs at least 12 characters, one digit flag per output. A non-digit
         ' character gives 0. E.g. "101000000000" switches on outputs 1 and 3 only.
         For i = 1 To 12
-            i_code_output(i) = CInt(Val(code_output.Substring(i - 1, 1)))
+            i_code_output(i) = Val(code_output.Substring(i - 1, 1))
         Next i
 
         'read management data
@@ -70,10 +70,10 @@ Partial Module Module1
             management_data.Add(str1, str2)
         Next i
 
-        i_option_burn = CInt(Val(management_data("i_option_burn")))
-        i_option_irrig = CInt(Val(management_data("i_option_irrig")))
-        i_option_tillage = CInt(Val(management_data("i_option_tillage")))
-        i_option_grass = CInt(Val(management_data("i_option_grass")))
+        i_option_burn = Val(management_data("i_option_burn"))
+        i_option_irrig = Val(management_data("i_option_irrig"))
+        i_option_tillage = Val(management_data("i_option_tillage"))
+        i_option_grass = Val(management_data("i_option_grass"))
 
         'space heterogeneities option
         code_zone(1) = 1
@@ -82,7 +82,7 @@ Partial Module Module1
         If i_option_grass > 0 Then code_zone(3) = 1 Else code_zone(3) = 0
         If i_option_irrig = 1 Then code_zone(2) = 1 Else code_zone(2) = 0
 
-        Dim area_cell As Single = CSng(10000.0 / (ddx * ddy))
+        Dim area_cell As Single = 10000.0 / (ddx * ddy)
 
         ' read data for soil coverage input file
         If i_option_grass > 0 Then
@@ -200,18 +200,18 @@ Partial Module Module1
             Input(1, clm(i))
             Input(1, lab(i))
             Input(1, sta(i))
-            ksat(i) = CSng(0.023228 * Exp(-17.53 * dul(i)))
-            b_soil(i) = CSng(1.1198 * Exp(4.8294 * dul(i)))
+            ksat(i) = 0.023228 * Exp(-17.53 * dul(i))
+            b_soil(i) = 1.1198 * Exp(4.8294 * dul(i))
             ' Porosity from bulk density with a particle density of 2.65. E.g. bd 1.325 gives
             ' porosity 0.5, psi_e about -2.71 and clay about 0.283.
-            porosity = CSng(1.0 - bd(i) / 2.65)
-            psi_e(i) = CSng(-44.394 * porosity * porosity + 23.872 * porosity - 3.5509)
-            clay(i) = CSng(0.0002 * Exp(14.509 * porosity))
+            porosity = 1.0 - bd(i) / 2.65
+            psi_e(i) = -44.394 * porosity * porosity + 23.872 * porosity - 3.5509
+            clay(i) = 0.0002 * Exp(14.509 * porosity)
             soil_depth = soil_depth + dlayr(i)
             ' Cumulative root weighting with depth in metres, approaching 1.016. wf(i) is the
             ' increment over the layer, so the weights sum to the curve's value at the profile
             ' bottom. E.g. two 0.15 m layers give wf(1) = 0.762 and wf(2) = 0.190.
-            wf_layer = CSng(1.016 * (1.0 - Exp(-4.16 * soil_depth / 0.45)))
+            wf_layer = 1.016 * (1.0 - Exp(-4.16 * soil_depth / 0.45))
             wf(i) = wf_layer - wf_before
             wf_before = wf_layer
         Loop
@@ -379,7 +379,7 @@ Partial Module Module1
         raupach(rad_zzz, r1, r2, r5m)
         ' Aerodynamic conductance from the mean wind and the raupach result at 3 m above the
         ' canopy.
-        ga_day = CSng(wind_medio * r5m / 1000.0)
+        ga_day = wind_medio * r5m / 1000.0
         e_plant_surface = 0.0
 
         evplant(header_year, e_plant_surface, cintercep)
@@ -434,7 +434,7 @@ Partial Module Module1
         Dim tmed, tt_grass, f_senes, dla, lai_dif, grass_proy As Single
 
         'Calculate average temperature
-        tmed = CSng(0.5 * (tmax + tmin))
+        tmed = 0.5 * (tmax + tmin)
 
         'thermal time calculation tt_grass
 
@@ -461,8 +461,8 @@ Partial Module Module1
                 ' The daily LAI gain is the Gompertz curve at today's cumulative thermal time
                 ' minus its value one day earlier. It is then scaled by water stress swf2 and by
                 ' factor_grass.
-                lai_dif = CSng(0.02 * a1_grass * Exp((-a2_grass) * Exp(-a3_grass * (sum_tt_grass - tt_grass))))
-                dla = CSng(0.02 * a1_grass * Exp((-a2_grass) * Exp(-a3_grass * (sum_tt_grass))))
+                lai_dif = 0.02 * a1_grass * Exp((-a2_grass) * Exp(-a3_grass * (sum_tt_grass - tt_grass)))
+                dla = 0.02 * a1_grass * Exp((-a2_grass) * Exp(-a3_grass * (sum_tt_grass)))
                 grass_proy = dla - lai_dif
                 grass_proy = grass_proy * swf2 * factor_grass
 
@@ -511,12 +511,12 @@ Partial Module Module1
         Dim fr_crop, deltaf_biom As Single
         ' Radiation intercepted by green grass, with an extinction coefficient of 0.6 and the qd
         ' share removed.
-        fr_crop = CSng(0.45 * solrad * (1 - qd) * (1.0 - Exp(-0.6 * lai_grass_green)))
+        fr_crop = 0.45 * solrad * (1 - qd) * (1.0 - Exp(-0.6 * lai_grass_green))
         ' CO2 response: Ca 400 gives s_crop of about 1.55.
         s_crop = -1.2345 + 3.2794 * (1.0 - Exp(-0.0047 * Ca))
         deltaf_biom = s_crop * fr_crop * swf1
         biomass_grass = biomass_grass + deltaf_biom
-        net_phot_grass = CSng(deltaf_biom * 1.32)
+        net_phot_grass = deltaf_biom * 1.32
     End Sub
 
     Sub start_grass()
@@ -559,9 +559,9 @@ Partial Module Module1
         biomass_grass = initial_grass_biomass
         ' Converts initial biomass to thermal time. E.g. a biomass of 100 gives about 1031
         ' degree-days.
-        sum_tt_grass = CSng((150.53 + 178.41 * (initial_grass_biomass) ^ 0.3466))
+        sum_tt_grass = (150.53 + 178.41 * (initial_grass_biomass) ^ 0.3466)
         ' Initial LAI is the growth curve at that thermal time, with no water-stress scaling.
-        lai_grass = CSng(0.02 * a1_grass * Exp((-a2_grass) * Exp(-a3_grass * (sum_tt_grass))))
+        lai_grass = 0.02 * a1_grass * Exp((-a2_grass) * Exp(-a3_grass * (sum_tt_grass)))
         'LAI GRASS SENESCENTE SE INICIALIZA a partir de sum_tt_grass
         If sum_tt_grass < tt_grass_senes_start Then
             lai_grass_senesc = 0.0
@@ -593,8 +593,8 @@ Partial Module Module1
         prof_g_ma = 0.0
         For k = 1 To n_layer
             prof_g_ma = prof_g_ma + dlayr(k)
-            asw_g = CSng(asw_g + (swc(k, 3) - ll(k)) * dlayr(k) * 10.0)
-            asw_s = CSng(asw_s + (dul(k) - ll(k)) * dlayr(k) * 10.0)
+            asw_g = asw_g + (swc(k, 3) - ll(k)) * dlayr(k) * 10.0
+            asw_s = asw_s + (dul(k) - ll(k)) * dlayr(k) * 10.0
             ' The layer that holds the root front is counted in full.
             If prof_g_ma >= root_depth_grass Then Exit For
         Next k
@@ -604,14 +604,14 @@ Partial Module Module1
 
         swf0 = asw_g / asw_s
         ' Below 0.3 relative available water, swf1 falls linearly. E.g. 0.15 gives 0.5.
-        If swf0 >= 0.3 Then swf1 = 1.0 Else swf1 = CSng(swf0 / 0.3)
+        If swf0 >= 0.3 Then swf1 = 1.0 Else swf1 = swf0 / 0.3
         swf1 = Max(swf1, 0.0)
 
         'holzman soil water functions
-        evapmax_grass = CSng(1.2 * et0pm * (1 - qd))
+        evapmax_grass = 1.2 * et0pm * (1 - qd)
         If evapmax_grass > 0.0 Then
             ' E.g. relative water 0.5 with evapmax_grass 4 mm gives 1.25, which is capped at 1.
-            swf2 = CSng(asw_g / asw_s / (0.1 * evapmax_grass))
+            swf2 = asw_g / asw_s / (0.1 * evapmax_grass)
             swf2 = Max(swf2, 0.0)
             swf2 = Min(swf2, 1.0)
         Else
@@ -619,7 +619,7 @@ Partial Module Module1
         End If
         '
         'grassext total; Riou (1978); Kemanian (2004)
-        ep_grass = CSng(evapmax_grass * (1.0 - Exp(-0.6 * lai_grass_green)))
+        ep_grass = evapmax_grass * (1.0 - Exp(-0.6 * lai_grass_green))
         ep_grass = ep_grass * swf1
 
         'remove ep_grass from each soil layer of the grass root zone
@@ -638,22 +638,22 @@ Partial Module Module1
         Dim stage_dul, stage_sw, delta_sw_d, adv1, et0_res, es_potential, es_zone As Single
 
 
-        r10 = CSng(dlayr(1) * 1000.0)
+        r10 = dlayr(1) * 1000.0
         u = (dul(1) - u_e / r10)
         r1 = alfae / r10
         r8 = dlayr(1)
-        r3 = CSng(r8 * 1000.0)
+        r3 = r8 * 1000.0
         stage_dul = dlayr(1) * dul(1) / r8
         stage_dul = stage_dul - u_e / r3
         stage_sw = dlayr(1) * swc(1, lll) / r8
 
-        r5 = CSng((stage_dul - stage_sw) ^ 2 / (r1 * r1))
-        delta_sw_d = CSng((stage_dul - stage_sw) / r1)
+        r5 = (stage_dul - stage_sw) ^ 2 / (r1 * r1)
+        delta_sw_d = (stage_dul - stage_sw) / r1
 
 
         ' Equals alfae at zero deficit and shrinks as the deficit grows. E.g. a deficit ratio of 1
         ' gives about 0.41 × alfae.
-        adv1 = CSng(alfae * (Sqrt(1 + delta_sw_d ^ 2) - delta_sw_d))
+        adv1 = alfae * (Sqrt(1 + delta_sw_d ^ 2) - delta_sw_d)
         es_potential = es_pot(lll)
         et0_res = (stage_sw - ll(1) / 3) * r8 * 1000
         et0_res = Max(et0_res, 0.0)
@@ -690,7 +690,7 @@ Partial Module Module1
             evap_zone = Min(es_act(i), dsum2)
             If evap_zone > 0.0 Then
                 For k = 1 To 2
-                    swc(k, i) = CSng(swc(k, i) - evap_zone * vacio(k) / dsum2 / 1000.0 / dlayr(k))
+                    swc(k, i) = swc(k, i) - evap_zone * vacio(k) / dsum2 / 1000.0 / dlayr(k)
                 Next k
 
             End If
@@ -723,27 +723,27 @@ Partial Module Module1
 
             vpd = es(tairh) - emedio
 
-            psych = CSng(2.5 - 0.002361 * tairh)
+            psych = 2.5 - 0.002361 * tairh
             ' Pressure in kPa from altitude. E.g. 500 m gives 95.55.
-            patm = CSng(101.3 - 0.0115 * altitude)
-            gamma = CSng(0.000646 * (1.0 + 0.000946 * tairh) * patm)
-            gamma_star = CSng(gamma * (1.0 + 0.34 * u2))
-            qj = CSng(0.8 * solradh - 65.0)
+            patm = 101.3 - 0.0115 * altitude
+            gamma = 0.000646 * (1.0 + 0.000946 * tairh) * patm
+            gamma_star = gamma * (1.0 + 0.34 * u2)
+            qj = 0.8 * solradh - 65.0
             qdh = qd * qj
             rs_dh = qj - qdh
-            a_dh = CSng(0.13 + 0.16 * u2)
-            conv = CSng(0.0032 * a_dh)
+            a_dh = 0.13 + 0.16 * u2
+            conv = 0.0032 * a_dh
 
             For j = 1 To n_zones
                 'soil evaporation depends on the soil cover
-                If j = 3 Then rs_dh = CSng(rs_dh * Exp(-0.4 * lai_grass))
+                If j = 3 Then rs_dh = rs_dh * Exp(-0.4 * lai_grass)
 
-                r1 = CSng(3.5 * ((sat(1) / swc(1, j)) ^ 2.3) + 33.5)
-                r2 = CSng(1.0 / r1)
-                ebp2a(j) = CSng((delta(tairh) * rs_dh + 1200.0 * vpd * conv) / (delta(tairh) + gamma * (1 + conv / r2)))
+                r1 = 3.5 * ((sat(1) / swc(1, j)) ^ 2.3) + 33.5
+                r2 = 1.0 / r1
+                ebp2a(j) = (delta(tairh) * rs_dh + 1200.0 * vpd * conv) / (delta(tairh) + gamma * (1 + conv / r2))
                 'el gamma_star definido por raupach no es consistente con el penman-monteith original
                 'asi que utilizo la estimacion de gamma que aparece en la funcion
-                dsum_evap(j) = CSng(dsum_evap(j) + ebp2a(j) * delt * 3600.0 / 1000000.0)
+                dsum_evap(j) = dsum_evap(j) + ebp2a(j) * delt * 3600.0 / 1000000.0
 
             Next j
         Next i
@@ -751,9 +751,9 @@ Partial Module Module1
         '**************************************************************************************
         'calculates soil evaporation by the daily method (mm) in the zones under study
         ev_s2 = dsum_evap(2)
-        ebp2b = CSng(ev_s2 / 2.45)
+        ebp2b = ev_s2 / 2.45
         ev_s1 = dsum_evap(1)
-        ebp2c = CSng(ev_s1 / 2.45)
+        ebp2c = ev_s1 / 2.45
 
         ' Dividing by a latent heat of 2.45 MJ/kg turns MJ/m2 into mm. Negative values are clipped
         ' to 0.
@@ -792,18 +792,18 @@ Partial Module Module1
 
         drain_bf = total_sw()
         For j = 1 To n_layer
-            cumthe = CSng((sat(j) - swc(j, lll)) * dlayr(j))
+            cumthe = (sat(j) - swc(j, lll)) * dlayr(j)
             ' A layer already above saturation adds its surplus to the incoming flux and is reset
             ' to sat.
             If cumthe < 0.0 Then
-                flux(j, lll) = CSng(flux(j, lll) - cumthe)
+                flux(j, lll) = flux(j, lll) - cumthe
                 swc(j, lll) = sat(j)
                 cumthe = 0.0
                 saturated = 1
             End If
             'Water enters a layer and does not fill it to saturation
             If flux(j, lll) = 0.0 Or flux(j, lll) <= cumthe Then
-                swc(j, lll) = CSng(swc(j, lll) + flux(j, lll) / dlayr(j))
+                swc(j, lll) = swc(j, lll) + flux(j, lll) / dlayr(j)
 
                 If swc(j, lll) < dul(j) + 0.003 Then
                     flux(j, lll) = 0.0
@@ -811,17 +811,17 @@ Partial Module Module1
                     ' Above dul plus a 0.003 tolerance, a fraction swcon of the water above dul
                     ' leaves the layer. E.g. dul 0.30, swc 0.36, swcon 0.5 and dlayr 0.2 drain 6
                     ' mm and leave swc at 0.33.
-                    exced = CSng((swc(j, lll) - dul(j)) * swcon * dlayr(j))
-                    swc(j, lll) = CSng(swc(j, lll) - exced / dlayr(j))
+                    exced = (swc(j, lll) - dul(j)) * swcon * dlayr(j)
+                    swc(j, lll) = swc(j, lll) - exced / dlayr(j)
                     flux(j, lll) = exced
                     idrsw(lll) = 1
                 End If
 
             Else
                 'drainage.
-                exced = CSng(swcon * (sat(j) - dul(j)) * dlayr(j))
-                swc(j, lll) = CSng(sat(j) - exced / dlayr(j))
-                flux(j, lll) = CSng(flux(j, lll) - cumthe + exced)
+                exced = swcon * (sat(j) - dul(j)) * dlayr(j)
+                swc(j, lll) = sat(j) - exced / dlayr(j)
+                flux(j, lll) = flux(j, lll) - cumthe + exced
                 idrsw(lll) = 1
             End If
             If j < n_layer Then
@@ -846,7 +846,7 @@ Partial Module Module1
         If i_option_drainage = 0 And drain > 0.0 Then
             For j = n_layer To 1 Step -1
                 ' drain_aa= max layer excess
-                drain_aa = CSng((sat(j) - swc(j, lll)) * dlayr(j) * frac_area(lll))
+                drain_aa = (sat(j) - swc(j, lll)) * dlayr(j) * frac_area(lll)
 
                 If drain < drain_aa Then
                     'we update swc to less than sat
@@ -924,10 +924,10 @@ Partial Module Module1
 
                 ' Conductance rises with the mean relative water content. E.g. both layers at 0.5
                 ' give 0.16 × 1.0² = 0.16.
-                q1 = CSng(0.16 * ((soilh_01 + soilh_02) / 2.0 + 0.5) ^ 2.0)
+                q1 = 0.16 * ((soilh_01 + soilh_02) / 2.0 + 0.5) ^ 2.0
                 ' Gradient per cm of mean distance between the layers. A positive flux moves water
                 ' up from layer k into layer j.
-                q1a = CSng((soilh_02 - soilh_01) / ((dpl(j) + dpl(k)) * 0.5))
+                q1a = (soilh_02 - soilh_01) / ((dpl(j) + dpl(k)) * 0.5)
                 flux_layer(j) = q1 * q1a
 
                 total_water_flux = flux_layer(j) / dpl(j)
@@ -986,57 +986,57 @@ Partial Module Module1
 
         rad_ratio = solrad / rext
         ' Maps rad_ratio from the range 0.25–0.75 onto 0–1. E.g. 0.5 gives 0.5.
-        coef_topt = CSng((rad_ratio - 0.25) / 0.5)
+        coef_topt = (rad_ratio - 0.25) / 0.5
         coef_topt = Max(coef_topt, 0.0)
         coef_topt = Min(coef_topt, 1.0)
 
-        alt_p = CSng(h_plants / 2.0)
+        alt_p = h_plants / 2.0
 
-        g_soil = CSng(1.18 - 0.44 * alt_p)
+        g_soil = 1.18 - 0.44 * alt_p
         g_soil = Min(g_soil, 1.0)
-        g_soil = CSng(0.84 - 0.24 * alt_p)
-        g_soil = CSng(0.88 - 0.29 * alt_p)
+        g_soil = 0.84 - 0.24 * alt_p
+        g_soil = 0.88 - 0.29 * alt_p
 
         'PENMAN--main estructure of soil evaporation
 
         etpm_tec = et0pm
         total_ae = etpm_tec * (1 - qd)
 
-        es_pot(1) = CSng(etpm_tec * (1.0 - qd))
+        es_pot(1) = etpm_tec * (1.0 - qd)
 
-        et0_calor_mean = CSng(0.5 * (tmax + tmin))
+        et0_calor_mean = 0.5 * (tmax + tmin)
         ' Net longwave radiation, using 4.9E-09 as the Stefan-Boltzmann constant in MJ/m2/K4/day
         ' and scaled for cloudiness through coef_topt.
-        rad_long = CSng((0.9 * coef_topt + 0.1) * (0.34 - 0.14 * emedio ^ 0.5) * (et0_calor_mean + 273.15) ^ 4 * 4.9E-09)
-        aaa_cw = CSng((0.8 * solrad - rad_long) / 2.45)
+        rad_long = (0.9 * coef_topt + 0.1) * (0.34 - 0.14 * emedio ^ 0.5) * (et0_calor_mean + 273.15) ^ 4 * 4.9E-09
+        aaa_cw = (0.8 * solrad - rad_long) / 2.45
 
 
-        r_soil = CSng(aaa_cw * (1.0 - qd))
+        r_soil = aaa_cw * (1.0 - qd)
         delta_r_soil = aaa_cw * g_soil
 
         pvvv = es(et0_calor_mean)
         der_pvvv = delta(et0_calor_mean)
-        ipsicroom = CSng(101.3 - (0.0115 * altitude))
+        ipsicroom = 101.3 - (0.0115 * altitude)
 
-        gamma_r_y_unos = CSng(0.000646 * (1.0 + 0.000946 * et0_calor_mean) * ipsicroom)
+        gamma_r_y_unos = 0.000646 * (1.0 + 0.000946 * et0_calor_mean) * ipsicroom
 
         der_apor = etpm_tec - der_pvvv / (der_pvvv + gamma_r_y_unos) * aaa_cw
 
         ' Partial wetting raises the wet zone's potential. E.g. a wet fraction of 0.25 gives 1.1 +
         ' 0.14 × ln 4, about 1.29.
-        If frac_area_wet > 0.0 And riego > 0.0 Then seft = CSng(1.1 + 0.14 * Log(1 / frac_area_wet)) Else seft = 1.0
+        If frac_area_wet > 0.0 And riego > 0.0 Then seft = 1.1 + 0.14 * Log(1 / frac_area_wet) Else seft = 1.0
         es_pot(2) = (der_apor + der_pvvv / (der_pvvv + gamma_r_y_unos) * delta_r_soil) * seft
         es_pot(2) = Max(es_pot(2), 0.0)
 
-        solid_crop = CSng((1.0 - x_es_pot_1 * frac_area_grass) / (1.0 - frac_area_grass))
-        solid_crop2 = CSng(Exp(-0.5 * lai_grass_green))
-        solid_total = CSng((1.0 - frac_area_grass) * solid_crop + frac_area_grass * solid_crop2)
+        solid_crop = (1.0 - x_es_pot_1 * frac_area_grass) / (1.0 - frac_area_grass)
+        solid_crop2 = Exp(-0.5 * lai_grass_green)
+        solid_total = (1.0 - frac_area_grass) * solid_crop + frac_area_grass * solid_crop2
 
         'evaporation under the grass cover
         If code_grass(doy) = 1 Then
             ' On grass days, grass cover reduces potential soil evaporation by exp(-0.4 × green
             ' LAI).
-            es_pot(3) = CSng(es_pot(1) * Exp(-0.4 * lai_grass_green))
+            es_pot(3) = es_pot(1) * Exp(-0.4 * lai_grass_green)
         Else
             es_pot(3) = es_pot(1)
         End If
