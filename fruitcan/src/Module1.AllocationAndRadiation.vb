@@ -796,13 +796,13 @@ Sub shading(ByVal i_hour As Integer)
         '        latitude must be in degrees, with northern hemisphere latitudes as negative values. In other
         '        words, humboldt bay would be -40 degrees latitude.
 
-        Dim latitude As Single, daylght_p As Single, xds As Single, xxx As Single
+        Dim latitude As Single, daylght_p As Single, xds As Single, cos_decl_lat As Single
         ' Sets the global decr as a side effect, as do int_cos_tet, rs_extra and cos_theta_noon.
         decr = declination(latitude_deg, day)
         latitude = latitude_deg * pi / 180 'degrees to radiants
         daylght_p = 0
-        xxx = Math.Sqrt((1 - Math.Sin(decr) ^ 2) * (1 - Math.Sin(latitude) ^ 2))
-        xds = -Math.Sin(decr) * Math.Sin(latitude) / xxx
+        cos_decl_lat = Math.Sqrt((1 - Math.Sin(decr) ^ 2) * (1 - Math.Sin(latitude) ^ 2))
+        xds = -Math.Sin(decr) * Math.Sin(latitude) / cos_decl_lat
         ' xds is the cosine of the half-day hour angle: xds >= 1 leaves 0 h, xds <= -1 gives 24 h,
         ' and xds = 0 gives 12 h. Days exceed 12 h when latitude and declination have the same
         ' sign.
@@ -872,7 +872,7 @@ Sub shading(ByVal i_hour As Integer)
     Public Function rs_extra(ByVal latitude_deg As Single, ByVal day As Integer) As Single
 
         Dim latitude As Single, gamma As Single, xds As Single, w1 As Single, csw1 As Single, axds As Single
-        Dim Rs1 As Single, xxddx As Single
+        Dim Rs1 As Single, local_time As Single
         ' purpose: compute daily total radiation (mj m-2 d-1), by integration, on day of the
         ' year.
 
@@ -887,8 +887,8 @@ Sub shading(ByVal i_hour As Integer)
         gamma = 360 * day * pi / 65700
 
         ' Steps of delt through the day.
-        For xxddx = delt / 2 To 24 - delt / 2 Step delt 'current local time
-            w1 = (xxddx + delt / 2.0 - 12) * 15 * pi / 180
+        For local_time = delt / 2 To 24 - delt / 2 Step delt 'current local time
+            w1 = (local_time + delt / 2.0 - 12) * 15 * pi / 180
 
             ' compute sine of solar elevation angle
             csw1 = System.Math.Sin(latitude) * System.Math.Sin(decr) + System.Math.Cos(latitude) * System.Math.Cos(decr) * System.Math.Cos(w1)
@@ -910,7 +910,7 @@ Sub shading(ByVal i_hour As Integer)
                 ' end for MJ m-2.
                 xs0d = xs0d + Rs1 * 3600.0 * delt
             End If
-        Next xxddx
+        Next local_time
         rs_extra = xs0d / 1000000
     End Function
     Public Function cos_theta_noon(ByVal latitude_deg As Single, ByVal day As Integer) As Single

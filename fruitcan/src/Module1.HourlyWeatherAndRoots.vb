@@ -529,9 +529,9 @@ Partial Module Module1
     ''' <summary>
     ''' At ±1 the division gives ±Infinity and the result is ±pi/2. Beyond ±1 the result is NaN.
     ''' </summary>
-    Function arcsin(ByVal xxx As Double) As Double
+    Function arcsin(ByVal a As Double) As Double
         On Error Resume Next
-        arcsin = Math.Atan(xxx / Math.Sqrt(-xxx * xxx + 1))
+        arcsin = Math.Atan(a / Math.Sqrt(-a * a + 1))
         On Error GoTo 0
     End Function
     Function limitar(fx As Single, limit1 As Single, limit2 As Single) As Single

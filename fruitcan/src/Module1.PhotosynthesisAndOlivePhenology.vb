@@ -654,16 +654,16 @@ Partial Module Module1
     End Sub
 
     Sub hourly_out(ByVal ipx As Int32, ByVal gs_sun As Single, ByVal gs_shade As Single, ByVal ep_sun_shade As Single, ByVal net_phot_tree As Single, ByVal tcanopy As Single)
-        Dim aaa As DateTime
+        Dim period_time As DateTime
         ' Each row is stamped at the middle of its interval. Example: ipx = 1 with 24 periods
         ' gives 00:30 of xdate.
-        aaa = xdate.AddHours((ipx - 0.5) / n_period_day * 24.0)
+        period_time = xdate.AddHours((ipx - 0.5) / n_period_day * 24.0)
 
         ' The file is opened in append mode and closed for every row. Str writes a "." decimal
         ' point and a leading space for non-negative values, while the date takes the current
         ' culture's format.
         Using outfile As IO.StreamWriter = New IO.StreamWriter(work_dir_complete & "\" & "output_hourly_" & run_name & ".csv", True)
-            outfile.WriteLine(aaa & "," & Str(tair) & "," & Str(vpd) & "," & Str(gs_sun) & "," & Str(gs_shade) & "," & Str(3600 * ep_sun_shade) & "," & Str(net_phot_tree) & "," & Str(tcanopy))
+            outfile.WriteLine(period_time & "," & Str(tair) & "," & Str(vpd) & "," & Str(gs_sun) & "," & Str(gs_shade) & "," & Str(3600 * ep_sun_shade) & "," & Str(net_phot_tree) & "," & Str(tcanopy))
         End Using
 
     End Sub

@@ -82,8 +82,6 @@ Partial Module Module1
         If i_option_grass > 0 Then code_zone(3) = 1 Else code_zone(3) = 0
         If i_option_irrig = 1 Then code_zone(2) = 1 Else code_zone(2) = 0
 
-        Dim area_cell As Single = 10000.0 / (ddx * ddy)
-
         ' read data for soil coverage input file
         If i_option_grass > 0 Then
             read_input_grass()
@@ -163,7 +161,7 @@ Partial Module Module1
         'read soil parameters
         Dim sfw, sw, sdd, depth_profile, pend, dl2, r1_rluni As Single
         Dim porosity, wf_layer As Single
-        Dim clm(30), lab(30), sta(30) As Single
+        Dim c_labile(30), c_resistant(30), c_stable(30) As Single
         Dim i, j As Integer
         Dim wf_before As Single = 0.0
 
@@ -197,9 +195,9 @@ Partial Module Module1
             Input(1, sat(i))
             Input(1, ph(i))
             Input(1, bd(i))
-            Input(1, clm(i))
-            Input(1, lab(i))
-            Input(1, sta(i))
+            Input(1, c_labile(i))
+            Input(1, c_resistant(i))
+            Input(1, c_stable(i))
             ksat(i) = 0.023228 * Exp(-17.53 * dul(i))
             b_soil(i) = 1.1198 * Exp(4.8294 * dul(i))
             ' Porosity from bulk density with a particle density of 2.65. E.g. bd 1.325 gives
@@ -224,9 +222,9 @@ Partial Module Module1
             For j = 1 To 3
                 ' Pools are split by zone area, so frac_area must already be set, as
                 ' read_input_general does.
-                c_pool_labile(i, j) = clm(i) * frac_area(j)
-                c_pool_resistant(i, j) = lab(i) * frac_area(j)
-                c_pool_stable(i, j) = sta(i) * frac_area(j)
+                c_pool_labile(i, j) = c_labile(i) * frac_area(j)
+                c_pool_resistant(i, j) = c_resistant(i) * frac_area(j)
+                c_pool_stable(i, j) = c_stable(i) * frac_area(j)
             Next j
         Next i
     End Sub
@@ -241,7 +239,7 @@ Partial Module Module1
         Dim swi As Single
         Dim sw_before, drainot, prect, runofft As Single
         Dim infil, infil_wet, infil_soil, mm, intercepted_water, bilwat, swb_tree As Single
-        Dim soilh_1, soilh_2, drain_bf, rad_zzz As Single
+        Dim soilh_1, soilh_2, drain_bf, z_ref As Single
         Dim r1, r2, header_year, cintercep As Single
         Dim sw_uptake, sw_after, sw_evap, sw_final As Single
 
@@ -374,9 +372,9 @@ Partial Module Module1
         For ii = 1 To n_zones
             es_actual(ii)
         Next ii
-        rad_zzz = h_plants + 3
+        z_ref = h_plants + 3
         soilh_1 = swc(1, 1)
-        raupach(rad_zzz, r1, r2, r5m)
+        raupach(z_ref, r1, r2, r5m)
         ' Aerodynamic conductance from the mean wind and the raupach result at 3 m above the
         ' canopy.
         ga_day = wind_medio * r5m / 1000.0
@@ -980,8 +978,8 @@ Partial Module Module1
     Sub e_soil_potential()
 
         Dim rad_ratio, coef_topt, alt_p, g_soil As Single
-        Dim etpm_tec, total_ae, et0_calor_mean, rad_long, aaa_cw, r_soil, delta_r_soil As Single
-        Dim pvvv, der_pvvv, ipsicroom, gamma_r_y_unos, der_apor, seft As Single
+        Dim etpm_tec, total_ae, et0_calor_mean, rad_long, net_rad_mm, r_soil, delta_r_soil As Single
+        Dim es_sat, delta_es_sat, p_air, gamma_psy, der_apor, seft As Single
         Dim solid_crop, solid_crop2, solid_total, x_es_pot_1 As Single
 
         rad_ratio = solrad / rext
@@ -1008,24 +1006,24 @@ Partial Module Module1
         ' Net longwave radiation, using 4.9E-09 as the Stefan-Boltzmann constant in MJ/m2/K4/day
         ' and scaled for cloudiness through coef_topt.
         rad_long = (0.9 * coef_topt + 0.1) * (0.34 - 0.14 * emedio ^ 0.5) * (et0_calor_mean + 273.15) ^ 4 * 4.9E-09
-        aaa_cw = (0.8 * solrad - rad_long) / 2.45
+        net_rad_mm = (0.8 * solrad - rad_long) / 2.45
 
 
-        r_soil = aaa_cw * (1.0 - qd)
-        delta_r_soil = aaa_cw * g_soil
+        r_soil = net_rad_mm * (1.0 - qd)
+        delta_r_soil = net_rad_mm * g_soil
 
-        pvvv = es(et0_calor_mean)
-        der_pvvv = delta(et0_calor_mean)
-        ipsicroom = 101.3 - (0.0115 * altitude)
+        es_sat = es(et0_calor_mean)
+        delta_es_sat = delta(et0_calor_mean)
+        p_air = 101.3 - (0.0115 * altitude)
 
-        gamma_r_y_unos = 0.000646 * (1.0 + 0.000946 * et0_calor_mean) * ipsicroom
+        gamma_psy = 0.000646 * (1.0 + 0.000946 * et0_calor_mean) * p_air
 
-        der_apor = etpm_tec - der_pvvv / (der_pvvv + gamma_r_y_unos) * aaa_cw
+        der_apor = etpm_tec - delta_es_sat / (delta_es_sat + gamma_psy) * net_rad_mm
 
         ' Partial wetting raises the wet zone's potential. E.g. a wet fraction of 0.25 gives 1.1 +
         ' 0.14 × ln 4, about 1.29.
         If frac_area_wet > 0.0 And riego > 0.0 Then seft = 1.1 + 0.14 * Log(1 / frac_area_wet) Else seft = 1.0
-        es_pot(2) = (der_apor + der_pvvv / (der_pvvv + gamma_r_y_unos) * delta_r_soil) * seft
+        es_pot(2) = (der_apor + delta_es_sat / (delta_es_sat + gamma_psy) * delta_r_soil) * seft
         es_pot(2) = Max(es_pot(2), 0.0)
 
         solid_crop = (1.0 - x_es_pot_1 * frac_area_grass) / (1.0 - frac_area_grass)
