@@ -7,7 +7,7 @@ Partial Module Module1
     ''' that later soil and carbon setup depends on.
     ''' </summary>
     Sub read_input_general()
-        Dim str1, str2 As String
+        Dim key, value As String
         Dim i As Integer
         Dim item_orchard() As String
 
@@ -18,9 +18,9 @@ Partial Module Module1
             ' Each line must be "key,value". A line without a comma, such as a blank line, fails
             ' on line(1). Text after a second comma is ignored.
             Dim line() As String = item_orchard(i).Split(",")
-            str1 = Trim(line(0))
-            str2 = Trim(line(1))
-            orchard_data.Add(str1, str2)
+            key = Trim(line(0))
+            value = Trim(line(1))
+            orchard_data.Add(key, value)
         Next i
 
         latitude_deg = Val(orchard_data("latitude_deg"))
@@ -38,9 +38,9 @@ Partial Module Module1
         item_simulation = File.ReadAllLines(work_dir_complete & "\input_options_simulation.txt")
         For i = 0 To item_simulation.Length - 1
             Dim line() As String = item_simulation(i).Split(",")
-            str1 = Trim(line(0))
-            str2 = Trim(line(1))
-            simulation_data.Add(str1, str2)
+            key = Trim(line(0))
+            value = Trim(line(1))
+            simulation_data.Add(key, value)
         Next i
         date_start = CDate(simulation_data("date_start"))
         date_end = CDate(simulation_data("date_end"))
@@ -65,9 +65,9 @@ Partial Module Module1
 
         For i = 0 To item_management.Length - 1
             Dim line() As String = item_management(i).Split(",")
-            str1 = Trim(line(0))
-            str2 = Trim(line(1))
-            management_data.Add(str1, str2)
+            key = Trim(line(0))
+            value = Trim(line(1))
+            management_data.Add(key, value)
         Next i
 
         i_option_burn = Val(management_data("i_option_burn"))
@@ -121,7 +121,7 @@ Partial Module Module1
     End Sub
 
     Sub read_management()
-        Dim str1, str2 As String
+        Dim key, value As String
         Dim i As Integer
         Dim item_harvest() As String
         Dim item_tillage() As String
@@ -130,27 +130,27 @@ Partial Module Module1
         item_harvest = File.ReadAllLines(work_dir_complete & "\input_harvest.txt")
         For i = 0 To item_harvest.Length - 1
             Dim line() As String = item_harvest(i).Split(",")
-            str1 = Trim(line(0))
-            str2 = Trim(line(1))
+            key = Trim(line(0))
+            value = Trim(line(1))
             ' CDate parses using the current culture settings.
-            harvest_dict.Add(CDate(str1), str2)
+            harvest_dict.Add(CDate(key), value)
         Next i
 
         Dim item_thinning() As String
         item_thinning = File.ReadAllLines(work_dir_complete & "\input_thinning.txt")
         For i = 0 To item_thinning.Length - 1
             Dim line() As String = item_thinning(i).Split(",")
-            str1 = Trim(line(0))
-            str2 = Trim(line(1))
-            thinning_dict.Add(CDate(str1), str2)
+            key = Trim(line(0))
+            value = Trim(line(1))
+            thinning_dict.Add(CDate(key), value)
         Next
 
         item_tillage = File.ReadAllLines(work_dir_complete & "\input_tillage.txt")
         For i = 0 To item_tillage.Length - 1
             Dim line() As String = item_tillage(i).Split(",")
-            str1 = Trim(line(0))
-            str2 = Trim(line(1))
-            tillage_dict.Add(CDate(str1), str2)
+            key = Trim(line(0))
+            value = Trim(line(1))
+            tillage_dict.Add(CDate(key), value)
         Next
 
     End Sub
