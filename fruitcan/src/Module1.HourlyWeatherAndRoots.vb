@@ -194,9 +194,9 @@ Partial Module Module1
         ipsenos = Int(hora_senos * n_period_day / 24)
         iplunch = Int(hora_lunch * n_period_day / 24)
 
-        Dim ddtmax_tmin_Tyest, ddtmax_tmin_casa As Single
+        Dim ddtmax_tmin_Tyest, ddtmax_tmin_today As Single
         ddtmax_tmin_Tyest = meteo_dict(tyest).Item("tmax") - meteo_dict(tyest).Item("tmin")
-        ddtmax_tmin_casa = meteo_dict(xdate).Item("tmax") - meteo_dict(xdate).Item("tmin")
+        ddtmax_tmin_today = meteo_dict(xdate).Item("tmax") - meteo_dict(xdate).Item("tmin")
 
         ' calcula coeficientes Tmin
         coef_b = 4 * ddtmax_tmin_Tyest / (dayl + 2 * retraso_tmax)
@@ -206,8 +206,8 @@ Partial Module Module1
 
         deltaT_yday20 = meteo_dict(tyest).Item("tmin") + coef_b * dayl - coef_c * dayl ^ 2
 
-        coef_b = 4 * ddtmax_tmin_casa / (dayl + 2 * retraso_tmax)
-        coef_c = 4 * ddtmax_tmin_casa / (dayl + 2 * retraso_tmax) ^ 2
+        coef_b = 4 * ddtmax_tmin_today / (dayl + 2 * retraso_tmax)
+        coef_c = 4 * ddtmax_tmin_today / (dayl + 2 * retraso_tmax) ^ 2
 
         deltaT_Max20 = meteo_dict(xdate).Item("tmin") + coef_b * dayl - coef_c * dayl ^ 2
 
